@@ -528,7 +528,7 @@ Public Class AppsMenu
                 End Try
             Next
             ' The "Folders" wrapper is made only when at least one place was built.
-            If list.Count > 0 AndAlso Settings.SystemFoldersAt = SystemFoldersPosition.Submenu Then
+            If list.Count > 0 AndAlso Settings.SystemFoldersAt = SystemFoldersPlacement.Submenu Then
                 Dim mi As New ToolStripMenuItem("Folders")
                 SetIcon(mi, IconSource.ForStock(StockIcon.Folder))
                 UseScrollingSubmenu(mi)
@@ -956,7 +956,7 @@ Public Class AppsMenu
     Private Shared Function ScanTree(root As String, showHidden As Boolean) As List(Of FolderEntry)
         Dim results As New List(Of FolderEntry)()
         ' A missing or unreachable root yields an empty list, not an exception.
-        If SafeIO.Probe(root, 2000) <> ProbeResult.Exists Then Return results
+        If SafeIO.Probe(root, 2000) <> PathState.Exists Then Return results
         Const MaxResults = 20000
         Const MaxDepth = 5
         ' System entries are always skipped. Hidden ones are skipped unless showHidden.

@@ -18,7 +18,7 @@ Public NotInheritable Class BackupActions
         Dim remembered As String = Settings.LastBackupFolder
         ' Any probe result other than Exists, such as a removed drive or an unreachable share,
         ' falls back to Documents, so the dialog never opens on a folder that is gone.
-        If Not String.IsNullOrEmpty(remembered) AndAlso SafeIO.Probe(remembered, 1500) = SafeIO.ProbeResult.Exists Then Return remembered
+        If Not String.IsNullOrEmpty(remembered) AndAlso SafeIO.Probe(remembered, 1500) = PathState.Exists Then Return remembered
         Return Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
     End Function
 

@@ -43,7 +43,7 @@ Public Class CatalogApp
         ' library item.
         Return New LibraryItem With {.Name = Name,
                                      .Path = Target,
-                                     .Kind = If(IsStoreApp, ItemKind.Store, ItemKind.FileSystem)}
+                                     .Kind = If(IsStoreApp, ItemKind.StoreApp, ItemKind.Application)}
     End Function
 
     ''' <summary>

@@ -76,7 +76,7 @@ Public NotInheritable Class IconChooser
         Dim path As String = SafeIO.ExpandPath(initialFile)
         ' A missing, unreachable or directory path falls back to imageres.dll, so the picker
         ' always opens on a file that holds icons.
-        If String.IsNullOrEmpty(path) OrElse SafeIO.Probe(path, 1500) <> PathState.Present OrElse SafeIO.IsDirectory(path) Then
+        If String.IsNullOrEmpty(path) OrElse SafeIO.Probe(path, 1500) <> PathState.Exists OrElse SafeIO.IsDirectory(path) Then
             path = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.System), "imageres.dll")
         End If
 

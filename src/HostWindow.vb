@@ -48,7 +48,7 @@ Public Class HostWindow
         _onTaskbar = show
         If show Then
             WindowState = FormWindowState.Minimized
-            If Not Visible Then Show()
+            If Not Visible Then Me.Show()
             ' Minimised is set again after Show, so the window is still minimised once it becomes
             ' visible.
             WindowState = FormWindowState.Minimized

@@ -329,7 +329,7 @@ Public NotInheritable Class IconProvider
 
     Private Shared Function LoadPathIcon(path As String, size As Integer) As Bitmap
         ' A path that doesn't answer quickly isn't a place to block.
-        If SafeIO.Probe(path, 1500) <> SafeIO.ProbeResult.Available Then Return Nothing
+        If SafeIO.Probe(path, 1500) <> PathState.Exists Then Return Nothing
 
         ' A file path is also a parsing name for the shell.
         Return LoadShellItemIcon(path, size)

@@ -76,7 +76,7 @@ Public Class ItemPropertiesDialog
         ' These fields are hidden for other kinds but still hold the item's values, so Apply
         ' writes them back unchanged apart from trimming. The same goes for the check boxes
         ' left out below.
-        If item.Kind = ItemKind.Shortcut OrElse item.Kind = ItemKind.File Then
+        If item.Kind = ItemKind.Application OrElse item.Kind = ItemKind.File Then
             DialogKit.AddRow(grid, "A&rguments:", _arguments)
             DialogKit.AddRow(grid, "Start &in:", _workDir)
         End If
@@ -93,7 +93,7 @@ Public Class ItemPropertiesDialog
         Dim optionsBox As New FlowLayoutPanel() With {
             .AutoSize = True, .FlowDirection = FlowDirection.TopDown,
             .Margin = New Padding(0, 6, 0, 0)}
-        If item.Kind = ItemKind.Shortcut OrElse item.Kind = ItemKind.File Then optionsBox.Controls.Add(_admin)
+        If item.Kind = ItemKind.Application OrElse item.Kind = ItemKind.File Then optionsBox.Controls.Add(_admin)
         If item.Kind = ItemKind.Folder Then optionsBox.Controls.Add(_contents)
         optionsBox.Controls.Add(_hidden)
         DialogKit.AddRow(grid, Nothing, optionsBox)

@@ -48,10 +48,10 @@ Public NotInheritable Class LibraryEditing
             End If
         End If
 
-        item.Kind = If(ProgramExtensions.Contains(ext), ItemKind.Program, ItemKind.Document)
+        item.Kind = If(ProgramExtensions.Contains(ext), ItemKind.Application, ItemKind.File)
         ' Only .exe files get a metadata name. Other program types keep their file name without
         ' the extension.
-        If item.Kind = ItemKind.Program Then item.Name = AppName(path)
+        If item.Kind = ItemKind.Application Then item.Name = AppName(path)
         Return item
     End Function
 
@@ -68,7 +68,7 @@ Public NotInheritable Class LibraryEditing
         Try
             ' An unreachable or slow path falls back to the file name within 1.5 seconds instead
             ' of blocking.
-            If SafeIO.Probe(path, 1500) <> SafeIO.ProbeResult.Ok Then Return fileName
+            If SafeIO.Probe(path, 1500) <> PathState.Exists Then Return fileName
             Dim description As String = FileVersionInfo.GetVersionInfo(path).FileDescription?.Trim()
             ' Descriptions over 60 characters, or ones that are just a file name ending in ".exe",
             ' are rejected.

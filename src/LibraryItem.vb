@@ -48,7 +48,7 @@ Public Class LibraryItem
     Public ReadOnly Property IsFileSystemItem As Boolean
         Get
             ' Unknown kinds count as file system items together with files and folders.
-            Return Kind = ItemKind.Unknown OrElse Kind = ItemKind.File OrElse Kind = ItemKind.Folder
+            Return Kind = ItemKind.Application OrElse Kind = ItemKind.File OrElse Kind = ItemKind.Folder
         End Get
     End Property
 

@@ -913,7 +913,7 @@ Public Class ManagerForm
                          Dim state As PathState = SafeIO.Probe(kv.Value, 2000)
                          ' A row whose check succeeds is left as it is; only a problem is posted
                          ' back.
-                         If state = PathState.Ok Then Continue For
+                         If state = PathState.Exists Then Continue For
                          sync.Post(Sub(args)
                                        ' Runs on the UI thread through the captured context. The
                                        ' list may have been refilled, or the window closed, since

@@ -153,8 +153,8 @@ Public Module MenuLayout
     Public Function MenuEntries(folder As LibraryFolder, isRoot As Boolean, defaultSort As MenuSort) As List(Of LayoutEntry)
         ' A folder set to Default follows defaultSort. If that is Default too, the manual layout
         ' is used.
-        Dim rule = If(folder.Sort = MenuSort.Default, defaultSort, folder.Sort)
-        If rule = MenuSort.Manual OrElse rule = MenuSort.Default Then Return EffectiveLayout(folder, isRoot)
+        Dim rule = If(folder.Sort = MenuSort.UseDefault, defaultSort, folder.Sort)
+        If rule = MenuSort.Manual OrElse rule = MenuSort.UseDefault Then Return EffectiveLayout(folder, isRoot)
 
         ' OrderBy is stable, so children with equal names keep their collection order.
         Dim folders = folder.Subfolders.OrderBy(Function(f) f.Name, Comparer(Of String).Create(AddressOf CompareNames)).ToList()

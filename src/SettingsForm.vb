@@ -472,8 +472,8 @@ Public Class SettingsForm
     Private Function Save() As Boolean
         ' The Run key is rewritten only when the box disagrees with it.
         If _startup.Checked <> StartupRegistration.IsEnabled() Then StartupRegistration.SetEnabled(_startup.Checked)
-        Settings.RunLocation = If(_inTaskbar.Checked, RunLocation.Taskbar, If(_inBoth.Checked, RunLocation.Both, RunLocation.Tray))
-        Settings.TrayClick = If(_clickManager.Checked, TrayClickAction.ManageMenu, TrayClickAction.ShowMenu)
+        Settings.RunLocation = If(_inTaskbar.Checked, RunLocation.Taskbar, If(_inBoth.Checked, RunLocation.Both, RunLocation.NotificationArea))
+        Settings.TrayClick = If(_clickManager.Checked, TrayClickAction.OpenManager, TrayClickAction.ShowMenu)
         ' Math.Max turns an index of -1, meaning nothing is selected, into 0, here and in the
         ' lines below. A missing selection is saved as the first entry.
         Settings.OnClose = CType(Math.Max(0, _onClose.SelectedIndex), CloseChoice)

@@ -56,7 +56,7 @@ Public NotInheritable Class ShellContextMenu
 
     ' The CMINVOKECOMMANDINFOEX of shobjidl.h, with the Unicode fields.
 
-    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
+    <StructLayout(Runtime.InteropServices.LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
     Private Structure CMINVOKECOMMANDINFOEX
         ''' <summary>
         ''' The fields follow the native layout in order, so reordering or removing one breaks
@@ -203,7 +203,7 @@ Public NotInheritable Class ShellContextMenu
 
             Dim path As String = target.FileSystemPath()
             ' A missing or unreachable path gives Nothing, so no menu is sought for it.
-            If String.IsNullOrEmpty(path) OrElse SafeIO.Probe(path, 2500) <> SafeIO.ProbeResult.Exists Then Return Nothing
+            If String.IsNullOrEmpty(path) OrElse SafeIO.Probe(path, 2500) <> PathState.Exists Then Return Nothing
             Return path
         Catch ex As Exception
             AppLog.Caught(ex, "ShellNameOf")
