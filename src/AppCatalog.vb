@@ -19,6 +19,8 @@ Public NotInheritable Class AppCatalog
     Public Shared Property LastScan As Date = Date.MinValue
     ' Raised on the UI thread when a scan has installed differing contents.
     Public Shared Event Changed As EventHandler
+    ' Raised on the UI thread after every scan, changed or not.
+    Public Shared Event Scanned As EventHandler
     Private Shared _ui As Threading.SynchronizationContext
     ' Scan-is-running flag and a re-scan request raised while busy.
     Private Shared _scanning As Integer
@@ -178,6 +180,7 @@ Public NotInheritable Class AppCatalog
                                          RaiseEvent Changed(Nothing, EventArgs.Empty)
                                      End If
                                  End If
+                                 RaiseEvent Scanned(Nothing, EventArgs.Empty)
                                  If _rescanRequested Then
                                      _rescanRequested = False
                                      Refresh()

@@ -68,7 +68,7 @@ Partial Public Class AppController
             _host.BeginInvoke(Sub() HandleCommand(args))
         ElseIf Not startupOrRestart Then
             ' A plain start welcomes the user and offers to start with Windows.
-            _host.BeginInvoke(AddressOf FirstRunWelcome)
+            _host.BeginInvoke(New MethodInvoker(AddressOf FirstRunWelcome))
         End If
 
         ' Shortly after startup, check for and offer updates, later quietly
@@ -224,11 +224,11 @@ Partial Public Class AppController
            (DateTime.UtcNow - _menuClosedAt).TotalMilliseconds < 350 _
             Then Return
 
-        Dim alt = (Control.ModifierKeys And Keys.Alt) = Keys.Alt
+        Dim showHidden = (Control.ModifierKeys And Keys.Shift) = Keys.Shift
         ' True only when the app runs on the taskbar alone (not Both) and the menu wasn't opened
         ' from the tray icon.
         Dim taskbarContext = Settings.RunLocation = RunLocation.Taskbar AndAlso origin <> MenuOrigin.Tray
-        Dim menu As New AppsMenu(Me, alt, taskbarContext, Cursor.Position)
+        Dim menu As New AppsMenu(Me, showHidden, taskbarContext, Cursor.Position)
         _openMenu = menu
         ' The close time feeds the 350 ms taskbar check. _openMenu is cleared only if no newer
         ' menu has replaced it. Disposal is posted so the strip isn't disposed inside its own
@@ -327,6 +327,14 @@ Partial Public Class AppController
         End If
         strip.Show(location, direction)
     End Sub
+
+    ''' <summary>The screen edge the taskbar sits on: 0 left, 1 top, 2 right, 3 bottom.</summary>
+    Private Shared Function TaskbarEdge() As Integer
+        ' ABM_GETTASKBARPOS = 5. Without an answer the taskbar is taken to be at the bottom.
+        Dim data As New NativeMethods.APPBARDATA With {.cbSize = CUInt(Runtime.InteropServices.Marshal.SizeOf(GetType(NativeMethods.APPBARDATA)))}
+        If NativeMethods.SHAppBarMessage(5, data) = IntPtr.Zero Then Return 3
+        Return CInt(data.uEdge)
+    End Function
 
     ''' <summary>
     ''' The open manager is reused and restored if minimized. Reveal runs only when a folder or item

@@ -7,7 +7,7 @@ Partial Class AppPickerDialog
     End Sub
 
     Private ReadOnly _search As New TextBox With {
-        .Dock = DockStyle.Fill, .PlaceholderText = "Search installed apps"}
+        .Dock = DockStyle.Fill}
     Private ReadOnly _list As New ListView With {
         .View = View.Details, .FullRowSelect = True, .HideSelection = False,
         .Dock = DockStyle.Fill, .HeaderStyle = ColumnHeaderStyle.Nonclickable}

@@ -660,7 +660,6 @@ Public Class AppsMenu
         ' 240 px scaled by DPI: 360 at 144 DPI.
         _searchBox = New MenuSearchBox() With {.AutoSize = False, .MinimumWidth = 240 * _dpi \ 96,
                                                .Width = 240 * _dpi \ 96, .BorderStyle = BorderStyle.FixedSingle}
-        _searchBox.TextBox.PlaceholderText = "Search apps, files and folders"
         _searchBox.AccessibleName = "Search"
         _searchSeparator = New ToolStripSeparator()
         If Settings.SearchAt = SearchPosition.Top Then
@@ -961,7 +960,7 @@ Public Class AppsMenu
         Const MaxDepth = 5
         ' System entries are always skipped. Hidden ones are skipped unless showHidden.
         Dim skip = CType(FileAttributes.System Or
-                       If(showHidden, FileAttributes.None, FileAttributes.Hidden), FileAttributes)
+                       If(showHidden, CType(0, FileAttributes), FileAttributes.Hidden), FileAttributes)
         Dim eo As New EnumerationOptions With {.IgnoreInaccessible = True, .AttributesToSkip = skip}
         Dim queue As New Queue(Of KeyValuePair(Of String, Integer))()
         queue.Enqueue(New KeyValuePair(Of String, Integer)(root, 0))

@@ -11,7 +11,7 @@ Public Class WebLinkDialog
     ''' The address row is added first, so Tab moves from the address to the name.
     ''' </summary>
     Private ReadOnly _name As TextBox = New TextBox() With {.Width = 320}
-    Private ReadOnly _address As TextBox = New TextBox() With {.Width = 320, .PlaceholderText = "https://"}
+    Private ReadOnly _address As TextBox = New TextBox() With {.Width = 320}
 
     Public Sub New()
         DialogKit.SetupDialog(Me, "Add Web Link", False)

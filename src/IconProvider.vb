@@ -560,7 +560,7 @@ Public NotInheritable Class IconProvider
                     ' Replaced even when identical, so LastUsed moves to this session.
                     Used(key) = New Entry With {.Data = bytes, .LastUsed = _session}
                     _dirty = True
-                    If old IsNot Nothing AndAlso old.Data.AsSpan().SequenceEqual(bytes) Then
+                    If old IsNot Nothing AndAlso old.Data.SequenceEqual(bytes) Then
                         ' Nothing new. Still write a save later so the
                         ' LastUsed values stay accurate.
                         ScheduleSaveLocked()
@@ -641,7 +641,7 @@ Public NotInheritable Class IconProvider
                     Next
                 End Using
                 ' Replacing in one move means the file is never half-written.
-                File.Move(tmp, target, True)
+                If File.Exists(target) Then File.Replace(tmp, target, Nothing) Else File.Move(tmp, target)
             Catch ex As Exception
                 AppLog.Caught(ex)
             End Try

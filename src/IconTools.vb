@@ -74,4 +74,40 @@ Public NotInheritable Class IconTools
     End Try
   End Function
 
+  ''' <summary>The icon at <paramref name="index"/> of a file (a negative index is a resource id),
+  ''' extracted at <paramref name="size"/>; Nothing when the file has no such icon.</summary>
+  Public Shared Function ExtractIcon(path As String, index As Integer, size As Integer) As Bitmap
+    Dim hIcon As IntPtr
+    ' The size's low word is the large icon's; no small icon is asked for.
+    If NativeMethods.SHDefExtractIcon(path, index, 0UI, hIcon, IntPtr.Zero, CUInt(size)) <> 0 Then Return Nothing
+    Return TakeIcon(hIcon)
+  End Function
+
+  ''' <summary>Turn an HBITMAP into a standalone 32-bit Bitmap keeping its alpha, and ALWAYS delete
+  ''' the handle.</summary>
+  Public Shared Function TakeHBitmap(hBitmap As IntPtr) As Bitmap
+    If hBitmap = IntPtr.Zero Then Return Nothing
+    Try
+      Using source = Image.FromHbitmap(hBitmap)
+        ' Bitmaps of other depths hold no alpha and are copied as they are.
+        If source.PixelFormat <> PixelFormat.Format32bppRgb Then Return New Bitmap(source)
+        ' FromHbitmap reads 32-bit pixels as RGB, dropping alpha; the same bytes read as ARGB keep it.
+        Dim data = source.LockBits(New Rectangle(0, 0, source.Width, source.Height), ImageLockMode.ReadOnly, source.PixelFormat)
+        Try
+          Using view As New Bitmap(data.Width, data.Height, data.Stride, PixelFormat.Format32bppArgb, data.Scan0)
+            Return New Bitmap(view)
+          End Using
+        Finally
+          source.UnlockBits(data)
+        End Try
+      End Using
+    Catch ex As Exception
+      AppLog.Caught(ex, "TakeHBitmap")
+      Return Nothing
+    Finally
+      ' As in TakeIcon, the caller hands over the handle.
+      NativeMethods.DeleteObject(hBitmap)
+    End Try
+  End Function
+
 End Class

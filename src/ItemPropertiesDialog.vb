@@ -231,8 +231,8 @@ Public Class ItemPropertiesDialog
         Dim start = Launcher.NearestExistingFolder(_target.Text)
         If _kind = ItemKind.Folder Then
             Using dialog As New FolderBrowserDialog() With {
-                .Description = "Choose the folder", .UseDescriptionForTitle = True}
-                If start IsNot Nothing Then dialog.InitialDirectory = start
+                .Description = "Choose the folder"}
+                If start IsNot Nothing Then dialog.SelectedPath = start
                 If dialog.ShowDialog(Me) = DialogResult.OK Then _target.Text = dialog.SelectedPath
             End Using
         Else

@@ -291,9 +291,8 @@ Public NotInheritable Class Launcher
         If live.Kind = ItemKind.Folder Then
             Using dlg As New FolderBrowserDialog()
                 dlg.Description = $"Locate ""{live.DisplayName}"""
-                dlg.UseDescriptionForTitle = True
                 Dim seed = NearestExistingFolder(live.Path)
-                If seed IsNot Nothing Then dlg.InitialDirectory = seed
+                If seed IsNot Nothing Then dlg.SelectedPath = seed
                 If dlg.ShowDialog(owner) = DialogResult.OK Then chosen = dlg.SelectedPath
             End Using
         ElseIf live.Kind = ItemKind.StoreApp OrElse live.Kind = ItemKind.WebLink Then

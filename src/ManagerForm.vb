@@ -1165,10 +1165,9 @@ Public Class ManagerForm
 
     Private Sub AddFolderLink()
         Using dialog As New FolderBrowserDialog() With {.Description = "Add Folder Link",
-                                                        .UseDescriptionForTitle = True, .Multiselect = True,
                                                         .ShowNewFolderButton = False}
             If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
-            AddItemsHere(dialog.SelectedPaths.Select(AddressOf LibraryEditing.ItemFromPath).ToList())
+            AddItemsHere({dialog.SelectedPath}.Select(AddressOf LibraryEditing.ItemFromPath).ToList())
         End Using
     End Sub
 
@@ -1201,7 +1200,7 @@ Public Class ManagerForm
         Using dialog As New FolderBrowserDialog() With {
             .Description = "Choose a folder: each folder inside it becomes a folder of the menu, each file an item. " &
                            "(This also imports the ""data"" folder of Launch From Systray 1.x.)",
-            .UseDescriptionForTitle = False, .ShowNewFolderButton = False}
+            .ShowNewFolderButton = False}
             If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
             Cursor = Cursors.WaitCursor
             Dim imported As LibraryFolder

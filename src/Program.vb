@@ -116,7 +116,6 @@ Public Module Program
 
         ' These calls must come before any window is created; several of them throw once a window
         ' exists.
-        Application.SetHighDpiMode(HighDpiMode.PerMonitorV2)
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
         ApplyAppearance()
@@ -223,16 +222,16 @@ Public Module Program
             ' High contrast forces Classic so a dark setting can't override the system's
             ' accessibility colours.
             If SystemInformation.HighContrast Then
-                Application.SetColorMode(SystemColorMode.Classic)
+                ColorMode.SetColorMode(SystemColorMode.Classic)
                 Return
             End If
             Select Case Settings.Appearance
                 Case AppearanceMode.Light
-                    Application.SetColorMode(SystemColorMode.Classic)
+                    ColorMode.SetColorMode(SystemColorMode.Classic)
                 Case AppearanceMode.Dark
-                    Application.SetColorMode(SystemColorMode.Dark)
+                    ColorMode.SetColorMode(SystemColorMode.Dark)
                 Case Else ' Follow system
-                    Application.SetColorMode(SystemColorMode.System)
+                    ColorMode.SetColorMode(SystemColorMode.System)
             End Select
         Catch ex As Exception
             AppLog.Caught(ex)

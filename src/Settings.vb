@@ -330,12 +330,12 @@ Public NotInheritable Class Settings
             ' Stored as comma-separated member names. Blank tokens and surrounding spaces are
             ' dropped.
             For Each token In ReadString("SystemFolders", "").Split(","c,
-                StringSplitOptions.RemoveEmptyEntries Or StringSplitOptions.TrimEntries)
+                StringSplitOptions.RemoveEmptyEntries).Select(Function(t) t.Trim())
                 Dim folder As SystemFolder
                 ' TryParse also accepts numeric text such as "99", so IsDefined filters out
                 ' undefined numbers. Unknown names and repeats are skipped, and the stored order
                 ' is kept.
-                If [Enum].TryParse(token, True, folder) AndAlso [Enum].IsDefined(folder) AndAlso Not result.Contains(folder) Then result.Add(folder)
+                If [Enum].TryParse(token, True, folder) AndAlso [Enum].IsDefined(GetType(SystemFolder), folder) AndAlso Not result.Contains(folder) Then result.Add(folder)
             Next
             Return result
         End Get

@@ -47,7 +47,7 @@ Public NotInheritable Class SettingsBackup
         ' Encoding.Unicode writes UTF-16 with a byte order mark, which lets ReadAllText decode the
         ' file on import.
         IO.File.WriteAllText(tempFile, content, Text.Encoding.Unicode)
-        IO.File.Move(tempFile, file, overwrite:=True)   ' atomic on the same volume
+        If IO.File.Exists(file) Then IO.File.Replace(tempFile, file, Nothing) Else IO.File.Move(tempFile, file)   ' atomic on the same volume
     End Sub
 
     Private Shared Function BuildExport(onlyActiveLibrary As Boolean) As String

@@ -130,7 +130,7 @@ Public Class SettingsForm
         AddHandler _apply.Click, Sub() Save()
         ' The handler is removed in OnFormClosed. Until then the event keeps this window
         ' reachable and updates its count.
-        AddHandler AppCatalog.Changed, AddressOf UpdateAppCount
+        AddHandler AppCatalog.Scanned, AddressOf UpdateAppCount
         ResumeLayout()
     End Sub
 
@@ -192,7 +192,7 @@ Public Class SettingsForm
 
     ''' <summary>Stops following changes to the installed apps.</summary>
     Protected Overrides Sub OnFormClosed(ByVal e As FormClosedEventArgs)
-        RemoveHandler AppCatalog.Changed, AddressOf UpdateAppCount
+        RemoveHandler AppCatalog.Scanned, AddressOf UpdateAppCount
         MyBase.OnFormClosed(e)
     End Sub
 
@@ -322,12 +322,12 @@ Public Class SettingsForm
         Dim refresh = DialogKit.NewButton("Re&fresh Now", DialogResult.None)
         AddHandler refresh.Click,
             Sub()
-                ' This text stays until AppCatalog raises Changed and UpdateAppCount replaces
+                ' This text stays until AppCatalog raises Scanned and UpdateAppCount replaces
                 ' it.
                 _appCount.Text = "Looking for installed apps…"
                 AppCatalog.Refresh()
             End Sub
-        ' Fills the label before the first Changed event arrives.
+        ' Fills the label before the first Scanned event arrives.
         UpdateAppCount(Nothing, EventArgs.Empty)
 
         Tip(_placement, "Show installed apps in their own ""All Apps"" submenu, directly in the menu, or not at all.", "Show installed apps")

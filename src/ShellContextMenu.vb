@@ -322,4 +322,120 @@ Public NotInheritable Class ShellContextMenu
 
 #End Region
 
+#Region "Showing"
+
+    ''' <summary>
+    '''   Shows <paramref name="menu"/>, the app's own items for an entry, at
+    '''   <paramref name="anchor"/> and runs the command chosen, returning once
+    '''   the menu is gone. With <paramref name="shellName"/> the own items follow
+    '''   Explorer's menu for it, less those whose windows-verb Explorer offers;
+    '''   without a shell menu the own strip is shown alone. <paramref name="onClose"/>
+    '''   runs once a command was chosen, before it runs. The strip is disposed.
+    ''' </summary>
+    Public Shared Sub Show(menu As ContextMenuStrip, shellName As String, anchor As Point,
+                           cascade As List(Of ToolStripDropDown), onClose As Action)
+        Dim shellMenu As IContextMenu = Nothing
+        Dim hmenu As IntPtr = IntPtr.Zero
+        Dim owner As MenuOwnerWindow = Nothing
+        Try
+            ' The right-click may have hidden the entry's dropdowns already (Mono hides them on
+            ' any mouse-up); they are shown again, so the apps menu stays open under this one.
+            For Each dropDown In cascade
+                If Not dropDown.Visible Then dropDown.Show()
+            Next
+            If shellName IsNot Nothing Then shellMenu = ShellMenuFor(shellName)
+            Dim command As Integer = -1
+            Try
+                If shellMenu IsNot Nothing Then
+                    hmenu = CreatePopupMenu()
+                    ' Shift asks for the extended verbs, as it does in Explorer. A failing
+                    ' HRESULT leaves no shell menu, and the own strip is shown alone.
+                    If shellMenu.QueryContextMenu(hmenu, 0, ShellFirst, ShellLast,
+                            If((Control.ModifierKeys And Keys.Shift) = Keys.Shift, CMF_EXTENDEDVERBS, CMF_NORMAL)) >= 0 Then
+                        Dim verbs = VerbsOf(shellMenu, hmenu)
+                        ' A separator is added only between two entries, so none leads, trails
+                        ' or doubles when own items are left out.
+                        Dim separate As Boolean = True
+                        For i As Integer = 0 To menu.Items.Count - 1
+                            Dim item = menu.Items(i)
+                            Dim tag = TryCast(item.Tag, String)
+                            If TypeOf item Is ToolStripSeparator Then
+                                separate = True
+                            ElseIf tag Is Nothing OrElse Not tag.StartsWith(ItemActions.SameAsWindowsVerb) _
+                                   OrElse Not verbs.Contains(tag.Substring(ItemActions.SameAsWindowsVerb.Length)) Then
+                                If separate AndAlso GetMenuItemCount(hmenu) > 0 Then AppendMenuW(hmenu, MF_SEPARATOR, UIntPtr.Zero, Nothing)
+                                separate = False
+                                Dim menuItem = TryCast(item, ToolStripMenuItem)
+                                AppendMenuW(hmenu, MF_STRING Or If(item.Enabled, 0UI, MF_GRAYED) Or
+                                            If(menuItem IsNot Nothing AndAlso menuItem.Checked, MF_CHECKED, 0UI),
+                                            New UIntPtr(CUInt(OwnFirst + i)), item.Text)
+                                ' The bold own item is the primary action, so it becomes the default.
+                                If item.Font.Bold Then SetMenuDefaultItem(hmenu, CUInt(OwnFirst + i), 0)
+                            End If
+                        Next
+                        owner = New MenuOwnerWindow(shellMenu)
+                        ' The owner is put in front so the menu closes on a click elsewhere, and
+                        ' the posted empty message lets it close properly (as TrackPopupMenu's
+                        ' documentation asks).
+                        SetForegroundWindow(owner.Handle)
+                        command = TrackPopupMenuEx(hmenu, TPM_RETURNCMD Or TPM_RIGHTBUTTON,
+                                                   anchor.X, anchor.Y, owner.Handle, IntPtr.Zero)
+                        PostMessage(owner.Handle, 0, IntPtr.Zero, IntPtr.Zero)
+                    End If
+                End If
+            Catch ex As Exception
+                ' Under Mono the user32 declarations throw; the own strip is shown instead.
+                AppLog.Caught(ex)
+                command = -1
+            End Try
+
+            If command = -1 Then
+                ' No shell menu was tracked: the own strip alone, shown and waited for, so
+                ' the apps menu stays open under it as it does under the shell menu.
+                ' A choice, by mouse or keyboard, closes the strip with ItemClicked before the
+                ' item's Click runs.
+                AddHandler menu.Closed, Sub(sender, e)
+                                            If e.CloseReason = ToolStripDropDownCloseReason.ItemClicked Then onClose()
+                                        End Sub
+                menu.Show(anchor)
+                While menu.Visible
+                    Application.DoEvents()
+                    Threading.Thread.Sleep(10)
+                End While
+            ElseIf command >= ShellFirst Then
+                onClose()
+                ' The command is passed by its offset, shown normally (1 = SW_SHOWNORMAL), with
+                ' the keys held and the point it was chosen at; a failing HRESULT is ignored.
+                Dim info As New CMINVOKECOMMANDINFOEX With {
+                    .cbSize = Marshal.SizeOf(GetType(CMINVOKECOMMANDINFOEX)),
+                    .fMask = CMIC_MASK_UNICODE Or CMIC_MASK_PTINVOKE Or
+                             If((Control.ModifierKeys And Keys.Shift) = Keys.Shift, CMIC_MASK_SHIFT_DOWN, 0UI) Or
+                             If((Control.ModifierKeys And Keys.Control) = Keys.Control, CMIC_MASK_CONTROL_DOWN, 0UI),
+                    .hwnd = owner.Handle,
+                    .lpVerb = New IntPtr(command - ShellFirst),
+                    .lpVerbW = New IntPtr(command - ShellFirst),
+                    .nShow = 1,
+                    .ptInvokeX = anchor.X,
+                    .ptInvokeY = anchor.Y}
+                shellMenu.InvokeCommand(info)
+            ElseIf command >= OwnFirst Then
+                onClose()
+                menu.Items(command - OwnFirst).PerformClick()
+            End If
+        Catch ex As Exception
+            AppLog.Caught(ex)
+        Finally
+            Try
+                If hmenu <> IntPtr.Zero Then DestroyMenu(hmenu)
+                owner?.DestroyHandle()
+                If shellMenu IsNot Nothing Then Marshal.ReleaseComObject(shellMenu)
+                menu.Dispose()
+            Catch ex As Exception
+                AppLog.Caught(ex)
+            End Try
+        End Try
+    End Sub
+
+#End Region
+
 End Class

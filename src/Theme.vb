@@ -18,7 +18,7 @@ Public NotInheritable Class Theme
     Public Shared ReadOnly Property IsDark As Boolean
         Get
             Try
-                Return Application.IsDarkModeEnabled
+                Return ColorMode.IsDarkModeEnabled
             Catch ex As Exception
                 AppLog.Caught(ex, "IsDark")
                 Return False

@@ -9,6 +9,10 @@ Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
 Imports System.Text.Json
 Imports Microsoft.Win32
+Imports Org.BouncyCastle.Asn1
+Imports Org.BouncyCastle.Asn1.X509
+Imports Org.BouncyCastle.Crypto.Parameters
+Imports Org.BouncyCastle.Security
 
 ''' <summary>
 ''' Checks, downloads, verifies and installs updates.
@@ -207,9 +211,9 @@ Public NotInheritable Class UpdateService
         ' hex digits, which is 32 bytes.
         Return p IsNot Nothing AndAlso p.File IsNot Nothing AndAlso p.Sha256 IsNot Nothing AndAlso
             p.File.Length > 4 AndAlso p.File.Length <= 128 AndAlso p.File.EndsWith(".zip", StringComparison.OrdinalIgnoreCase) AndAlso
-            Char.IsAsciiLetterOrDigit(p.File(0)) AndAlso
-            p.File.All(Function(c As Char) Char.IsAsciiLetterOrDigit(c) OrElse c = "."c OrElse c = "-"c OrElse c = "_"c) AndAlso
-            p.Sha256.Length = 64 AndAlso p.Sha256.All(AddressOf Char.IsAsciiHexDigit) AndAlso p.Size > 0 AndAlso p.Size <= MaximumPackageBytes
+            p.File(0) Like "[A-Za-z0-9]" AndAlso
+            p.File.All(Function(c As Char) c Like "[A-Za-z0-9]" OrElse c = "."c OrElse c = "-"c OrElse c = "_"c) AndAlso
+            p.Sha256.Length = 64 AndAlso p.Sha256.All(AddressOf Uri.IsHexDigit) AndAlso p.Size > 0 AndAlso p.Size <= MaximumPackageBytes
     End Function
 
     ''' <summary>
@@ -237,20 +241,23 @@ Public NotInheritable Class UpdateService
     ''' <summary>Verify an ECDSA P-256 signature (SHA-256) over <paramref name="message"/> against a base64 SubjectPublicKeyInfo public key.</summary>
     Public Shared Function VerifySignature(publicKeyBase64 As String, message As Byte(), signatureBase64 As String) As Boolean
         Try
-            Using verifier = ECDsa.Create()
-                Dim keyBytes = Convert.FromBase64String(publicKeyBase64)
-                Dim consumed As Integer
-                verifier.ImportSubjectPublicKeyInfo(keyBytes, consumed)
-                ' Refuse a key with unexpected trailing bytes; P-256 only.
-                If consumed <> keyBytes.Length OrElse verifier.KeySize <> 256 Then Return False
-                Dim sig = Convert.FromBase64String(signatureBase64)
-                ' Accept both signature encodings an implementation may produce.
-                Return verifier.VerifyData(message, sig, HashAlgorithmName.SHA256, DSASignatureFormat.Rfc3279DerSequence) OrElse
-                       verifier.VerifyData(message, sig, HashAlgorithmName.SHA256, DSASignatureFormat.IeeeP1363FixedFieldConcatenation)
-            End Using
+            Dim keyBytes = Convert.FromBase64String(publicKeyBase64)
+            ' FromByteArray refuses a key with unexpected trailing bytes; P-256 only.
+            Dim verifier = DirectCast(PublicKeyFactory.CreateKey(SubjectPublicKeyInfo.GetInstance(Asn1Object.FromByteArray(keyBytes))), ECPublicKeyParameters)
+            If verifier.Parameters.Curve.FieldSize <> 256 Then Return False
+            Dim sig = Convert.FromBase64String(signatureBase64)
+            ' Accept both signature encodings an implementation may produce.
+            Dim verifies = Function(algorithm As String)
+                               Dim signer = SignerUtilities.GetSigner(algorithm)
+                               signer.Init(False, verifier)
+                               signer.BlockUpdate(message, 0, message.Length)
+                               Return signer.VerifySignature(sig)
+                           End Function
+            Return verifies("SHA-256withECDSA") OrElse verifies("SHA-256withPLAIN-ECDSA")
         Catch ex As FormatException
             AppLog.Caught(ex)
-        Catch ex As CryptographicException
+        Catch ex As Exception
+            ' BouncyCastle reports an unreadable key or signature with other exception types.
             AppLog.Caught(ex)
         End Try
         Return False
@@ -522,8 +529,8 @@ Public NotInheritable Class UpdateService
     End Function
 
     Private Shared Function HashOf(file As String) As Byte()
-        Using stream As New IO.FileStream(file, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
-            Return SHA256.HashData(stream)
+        Using stream As New IO.FileStream(file, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read), sha = SHA256.Create()
+            Return sha.ComputeHash(stream)
         End Using
     End Function
 
@@ -551,7 +558,7 @@ Public NotInheritable Class UpdateService
                         If response.Content.Headers.ContentLength > MaximumManifestBytes Then
                             Return UpdateCheckResult.Failed("The update information is too large.")
                         End If
-                        Using stream = Await response.Content.ReadAsStreamAsync(cts.Token).ConfigureAwait(False)
+                        Using stream = Await response.Content.ReadAsStreamAsync().ConfigureAwait(False)
                             json = Await ReadBoundedAsync(stream, MaximumManifestBytes, cts.Token).ConfigureAwait(False)
                         End Using
                     End Using
@@ -564,7 +571,7 @@ Public NotInheritable Class UpdateService
                 If New IO.FileInfo(file).Length > MaximumManifestBytes Then
                     Return UpdateCheckResult.Failed("The update information is too large.")
                 End If
-                json = Await IO.File.ReadAllBytesAsync(file, cancellation).ConfigureAwait(False)
+                json = Await Task.Run(Function() IO.File.ReadAllBytes(file), cancellation).ConfigureAwait(False)
             End If
         Catch ex As Exception When TypeOf ex Is HttpRequestException OrElse TypeOf ex Is OperationCanceledException OrElse
                                    TypeOf ex Is IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse
@@ -598,7 +605,7 @@ Public NotInheritable Class UpdateService
         Using memory As New IO.MemoryStream()
             Dim buffer(16383) As Byte
             Do
-                Dim count = Await stream.ReadAsync(buffer, cancellation).ConfigureAwait(False)
+                Dim count = Await stream.ReadAsync(buffer, 0, buffer.Length, cancellation).ConfigureAwait(False)
                 If count = 0 Then Exit Do
                 ' The limit is checked before writing, so memory never holds more than the
                 ' limit.
@@ -635,7 +642,7 @@ Public NotInheritable Class UpdateService
                     Using response = Await Http.GetAsync(New Uri(root, update.Package.File),
                                                              HttpCompletionOption.ResponseHeadersRead, cts.Token).ConfigureAwait(False)
                         response.EnsureSuccessStatusCode()
-                        Using stream = Await response.Content.ReadAsStreamAsync(cts.Token).ConfigureAwait(False)
+                        Using stream = Await response.Content.ReadAsStreamAsync().ConfigureAwait(False)
                             Await SaveVerifiedAsync(stream, package, update.Package, progress, cts.Token).ConfigureAwait(False)
                         End Using
                     End Using
@@ -672,20 +679,20 @@ Public NotInheritable Class UpdateService
             Dim buffer(65535) As Byte
             Dim total As Long = 0
             Do
-                Dim count = Await input.ReadAsync(buffer, cancellation).ConfigureAwait(False)
+                Dim count = Await input.ReadAsync(buffer, 0, buffer.Length, cancellation).ConfigureAwait(False)
                 If count = 0 Then Exit Do
                 total += count
                 ' The download stops as soon as it passes the signed size, not only at the
                 ' end.
                 If total > package.Size Then Throw New IO.InvalidDataException("The update is larger than expected.")
                 hash.AppendData(buffer, 0, count)
-                Await file.WriteAsync(buffer.AsMemory(0, count), cancellation).ConfigureAwait(False)
+                Await file.WriteAsync(buffer, 0, count, cancellation).ConfigureAwait(False)
                 ' Progress is a fraction from 0 to 1; 1,048,576 of 4,194,304 bytes reports
                 ' 0.25.
                 progress?.Report(total / CDbl(package.Size))
             Loop
             If total <> package.Size OrElse
-               Not Convert.ToHexString(hash.GetHashAndReset()).Equals(package.Sha256, StringComparison.OrdinalIgnoreCase) Then
+               Not BitConverter.ToString(hash.GetHashAndReset()).Replace("-", "").Equals(package.Sha256, StringComparison.OrdinalIgnoreCase) Then
                 Throw New IO.InvalidDataException("The downloaded update is damaged or incomplete.")
             End If
         End Using

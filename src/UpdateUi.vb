@@ -178,7 +178,7 @@ Public NotInheritable Class UpdateUi
                             ' Built in the Created handler, so reports reach the bar on the UI
                             ' thread. A fraction of 0.456 shows as 46; values outside 0–1 are
                             ' clamped.
-                            Dim progress = New Progress(Of Double)(Sub(p) bar.Value = CInt(Math.Clamp(p * 100, 0, 100)))
+                            Dim progress = New Progress(Of Double)(Sub(p) bar.Value = CInt(Math.Min(Math.Max(p * 100, 0), 100)))
                             Dim installer = Await UpdateService.DownloadAndStageAsync(update, progress, cancel.Token)
 
                             ' Nothing here means the download finished after the user closed the
