@@ -29,7 +29,7 @@ Public Class FolderPropertiesDialog
 
         Dim grid = DialogKit.NewGrid()
         grid.RowCount = 1
-        grid.RowStyles.Add(New RowStyle(SizeType.Absolute))
+        grid.RowStyles.Add(New RowStyle(SizeType.AutoSize))
         grid.Controls.Add(_picture, 0, 0)
         ' The top level has no name box. _name is still filled but never read for it.
         If isRoot Then

@@ -40,7 +40,7 @@ Public Class ItemPropertiesDialog
         Dim grid = DialogKit.NewGrid()
         grid.Controls.Add(_picture, 0, 0)
         grid.RowCount = 1
-        grid.RowStyles.Add(New RowStyle(SizeType.Absolute))
+        grid.RowStyles.Add(New RowStyle(SizeType.AutoSize))
         _name.Anchor = AnchorStyles.Left Or AnchorStyles.Right
         grid.Controls.Add(_name, 1, 0)
 

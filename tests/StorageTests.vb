@@ -52,7 +52,7 @@ Public Class StorageTests
             Settings.RunLocation = RunLocation.Both
 
             Assert.Equal(CloseChoice.Quit, Settings.OnClose)
-            Assert.Equal({SystemFolder.Downloads, SystemFolder.Desktop}, Settings.SystemFolders)
+            Assert.Equal(New List(Of SystemFolder) From {SystemFolder.Downloads, SystemFolder.Desktop}, Settings.SystemFolders)
             Assert.Equal(RunLocation.Both, Settings.RunLocation)
         End Using
     End Sub
@@ -64,7 +64,7 @@ Public Class StorageTests
                 key.SetValue("SystemFolders", " Desktop , Nowhere,99,,desktop, Downloads ")
             End Using
 
-            Assert.Equal({SystemFolder.Desktop, SystemFolder.Downloads}, Settings.SystemFolders)
+            Assert.Equal(New List(Of SystemFolder) From {SystemFolder.Desktop, SystemFolder.Downloads}, Settings.SystemFolders)
         End Using
     End Sub
 
