@@ -326,17 +326,19 @@ Public NotInheritable Class ShellContextMenu
 
     ''' <summary>
     '''   Shows <paramref name="menu"/>, the app's own items for an entry, at
-    '''   <paramref name="anchor"/> and runs the command chosen, returning once
-    '''   the menu is gone. With <paramref name="shellName"/> the own items follow
-    '''   Explorer's menu for it, less those whose windows-verb Explorer offers;
-    '''   without a shell menu the own strip is shown alone. <paramref name="onClose"/>
-    '''   runs once a command was chosen, before it runs. The strip is disposed.
+    '''   <paramref name="anchor"/> and runs the command chosen. With
+    '''   <paramref name="shellName"/> the own items follow Explorer's menu for it,
+    '''   less those whose windows-verb Explorer offers, and this returns once the
+    '''   menu is gone; without a shell menu the own strip is shown alone and this
+    '''   returns while it is open. <paramref name="onClose"/> runs once a command
+    '''   was chosen, before it runs. The strip is disposed.
     ''' </summary>
     Public Shared Sub Show(menu As ContextMenuStrip, shellName As String, anchor As Point,
                            cascade As List(Of ToolStripDropDown), onClose As Action)
         Dim shellMenu As IContextMenu = Nothing
         Dim hmenu As IntPtr = IntPtr.Zero
         Dim owner As MenuOwnerWindow = Nothing
+        Dim ownShown As Boolean
         Try
             ' The right-click may have hidden the entry's dropdowns already (Mono hides them on
             ' any mouse-up); they are shown again, so the apps menu stays open under this one.
@@ -390,18 +392,15 @@ Public NotInheritable Class ShellContextMenu
             End Try
 
             If command = -1 Then
-                ' No shell menu was tracked: the own strip alone, shown and waited for, so
-                ' the apps menu stays open under it as it does under the shell menu.
-                ' A choice, by mouse or keyboard, closes the strip with ItemClicked before the
-                ' item's Click runs.
+                ' No shell menu was tracked: the own strip alone, left to the message loop
+                ' (Mono's routes the keys to it). A choice, by mouse or keyboard, closes it
+                ' with ItemClicked before the item's Click runs; it is disposed after that.
                 AddHandler menu.Closed, Sub(sender, e)
                                             If e.CloseReason = ToolStripDropDownCloseReason.ItemClicked Then onClose()
+                                            menu.BeginInvoke(New MethodInvoker(AddressOf menu.Dispose))
                                         End Sub
                 menu.Show(anchor)
-                While menu.Visible
-                    Application.DoEvents()
-                    Threading.Thread.Sleep(10)
-                End While
+                ownShown = True
             ElseIf command >= ShellFirst Then
                 onClose()
                 ' The command is passed by its offset, shown normally (1 = SW_SHOWNORMAL), with
@@ -429,7 +428,7 @@ Public NotInheritable Class ShellContextMenu
                 If hmenu <> IntPtr.Zero Then DestroyMenu(hmenu)
                 owner?.DestroyHandle()
                 If shellMenu IsNot Nothing Then Marshal.ReleaseComObject(shellMenu)
-                menu.Dispose()
+                If Not ownShown Then menu.Dispose()
             Catch ex As Exception
                 AppLog.Caught(ex)
             End Try

@@ -13,6 +13,14 @@ Public Class ContextMenuTests
         Return menu.Items.OfType(Of ToolStripMenuItem).Select(Function(i) i.Text).ToArray()
     End Function
 
+    ''' <summary>Runs the message loop until the shown strip has been closed and released.</summary>
+    Private Shared Sub WaitForDisposal(menu As ContextMenuStrip)
+        Dim deadline = Date.Now.AddSeconds(5)
+        While Not menu.IsDisposed AndAlso Date.Now < deadline
+            Application.DoEvents()
+        End While
+    End Sub
+
     <Fact>
     Public Sub LibraryItemAndInstalledAppOfferTheirActions()
         Dim file = Path.GetTempFileName()
@@ -40,15 +48,10 @@ Public Class ContextMenuTests
             Dim shellName As String = Nothing
             Dim menu = MenuFor(MenuTarget.ForItem(item), shellName)
             Dim closes As Integer
-            ' The choice is made while the menu is up, as a user makes it.
-            Dim timer As New Timer With {.Interval = 200}
-            AddHandler timer.Tick, Sub()
-                                       timer.Stop()
-                                       menu.Items.OfType(Of ToolStripMenuItem).First(Function(i) i.Text = "&Hide from Menu").PerformClick()
-                                   End Sub
-            timer.Start()
             ShellContextMenu.Show(menu, shellName, New Point(100, 100), New List(Of ToolStripDropDown), Sub() closes += 1)
-            timer.Dispose()
+            ' The choice is made while the menu is up, as a user makes it.
+            menu.Items.OfType(Of ToolStripMenuItem).First(Function(i) i.Text = "&Hide from Menu").PerformClick()
+            WaitForDisposal(menu)
             Assert.Equal(1, closes)
             Assert.True(LibraryStore.Library.Root.FindItem(item.Id).Hidden)
             Assert.True(menu.IsDisposed)
@@ -59,14 +62,9 @@ Public Class ContextMenuTests
     Public Sub DismissingTheMenuRunsNothing()
         Dim menu = ItemActions.BuildContextMenu(MenuTarget.ForItem(New LibraryItem With {.Name = "Site", .Kind = ItemKind.WebLink, .Path = "https://example.com/"}))
         Dim closes As Integer
-        Dim timer As New Timer With {.Interval = 200}
-        AddHandler timer.Tick, Sub()
-                                   timer.Stop()
-                                   menu.Close(ToolStripDropDownCloseReason.Keyboard)
-                               End Sub
-        timer.Start()
         ShellContextMenu.Show(menu, Nothing, New Point(100, 100), New List(Of ToolStripDropDown), Sub() closes += 1)
-        timer.Dispose()
+        menu.Close(ToolStripDropDownCloseReason.Keyboard)
+        WaitForDisposal(menu)
         Assert.Equal(0, closes)
         Assert.True(menu.IsDisposed)
     End Sub
