@@ -8,19 +8,20 @@ Public Class AboutForm
     Public Sub New()
         DialogKit.SetupDialog(Me, "About " & AppInfo.ProductName)
         Dim iconPx = LogicalToDeviceUnits(48)
-        Dim picture As New PictureBox() With {
-            .Image = AppInfo.AppBitmap(iconPx), .Size = New Size(iconPx, iconPx),
-            .SizeMode = PictureBoxSizeMode.CenterImage, .Margin = New Padding(0, 0, 12, 0),
-            .Anchor = AnchorStyles.Top, .AccessibleName = "Icon",
-            .AccessibleRole = System.Windows.Forms.AccessibleRole.Graphic}
-        Dim title As New Label() With {.Text = AppInfo.ProductName, .AutoSize = True,
-                                       .Font = New Font(Font, FontStyle.Bold)}
+        Dim bitmap = AppInfo.AppBitmap(iconPx)
+        Dim bold As New Font(Font, FontStyle.Bold)
         ' The window owns the bitmap and the bold font; neither control disposes them.
         AddHandler Disposed,
             Sub()
-                picture.Image.Dispose()
-                title.Font.Dispose()
+                bitmap.Dispose()
+                bold.Dispose()
             End Sub
+        Dim picture As New PictureBox() With {
+            .Image = bitmap, .Size = New Size(iconPx, iconPx),
+            .SizeMode = PictureBoxSizeMode.CenterImage, .Margin = New Padding(0, 0, 12, 0),
+            .Anchor = AnchorStyles.Top, .AccessibleName = "Icon",
+            .AccessibleRole = System.Windows.Forms.AccessibleRole.Graphic}
+        Dim title As New Label() With {.Text = AppInfo.ProductName, .AutoSize = True, .Font = bold}
 
         ' Name, version and copyright first, then one link a line.
         Dim info As New FlowLayoutPanel() With {

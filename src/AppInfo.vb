@@ -82,7 +82,7 @@ Public NotInheritable Class AppInfo
 
 	Public Shared ReadOnly Property ExecutablePath As String
 		Get
-			Return If(Process.GetCurrentProcess().MainModule?.FileName, Application.ExecutablePath)
+			Return If(Reflection.Assembly.GetEntryAssembly()?.Location, Application.ExecutablePath)
 		End Get
 	End Property
 
