@@ -116,11 +116,13 @@ Namespace Global.System.Windows.Forms
                 y += 32
             End If
             _form.ClientSize = New Size(W, y)
-            ' Without a default button the first one is, as in a task dialog; it also takes the focus.
+            ' Without a default button the first one is, as in a task dialog. It takes the focus: through
+            ' ActiveControl before the form shows, through Focus on a page navigated to.
             Dim defaultButton = If(p.DefaultButton, p.Buttons.FirstOrDefault())
             _form.AcceptButton = defaultButton?.Control
             _form.ResumeLayout()
-            defaultButton?.Control.Select()
+            _form.ActiveControl = defaultButton?.Control
+            defaultButton?.Control.Focus()
         End Sub
 
         Private Function AddLabel(text As String, font As Font, x As Integer, y As Integer, width As Integer) As Integer
