@@ -1149,8 +1149,9 @@ Public Class ManagerForm
         LibraryStore.MarkChanged()
         RebuildTree()
         SelectEntries({LayoutEntry.ForFolder(folder.Id)})
-        ' Renaming starts only when the selection came out as exactly the new folder.
-        If _list.SelectedItems.Count = 1 Then _list.SelectedItems(0).BeginEdit()
+        ' Renaming starts after the rebuild that the change queued, which would end it, and only
+        ' when the selection came out as exactly the new folder.
+        BeginInvoke(New Action(Sub() If _list.SelectedItems.Count = 1 Then _list.SelectedItems(0).BeginEdit()))
     End Sub
 
     Private Sub AddFiles()
