@@ -13,14 +13,6 @@ Public Class ContextMenuTests
         Return menu.Items.OfType(Of ToolStripMenuItem).Select(Function(i) i.Text).ToArray()
     End Function
 
-    ''' <summary>Runs the message loop until the shown strip has been closed and released.</summary>
-    Private Shared Sub WaitForDisposal(menu As ContextMenuStrip)
-        Dim deadline = Date.Now.AddSeconds(5)
-        While Not menu.IsDisposed AndAlso Date.Now < deadline
-            Application.DoEvents()
-        End While
-    End Sub
-
     <Fact>
     Public Sub LibraryItemAndInstalledAppOfferTheirActions()
         Dim file = Path.GetTempFileName()
@@ -51,7 +43,7 @@ Public Class ContextMenuTests
             ShellContextMenu.Show(menu, shellName, New Point(100, 100), New List(Of ToolStripDropDown), Sub() closes += 1)
             ' The choice is made while the menu is up, as a user makes it.
             menu.Items.OfType(Of ToolStripMenuItem).First(Function(i) i.Text = "&Hide from Menu").PerformClick()
-            WaitForDisposal(menu)
+            Pump(Function() menu.IsDisposed)
             Assert.Equal(1, closes)
             Assert.True(LibraryStore.Library.Root.FindItem(item.Id).Hidden)
             Assert.True(menu.IsDisposed)
@@ -64,7 +56,7 @@ Public Class ContextMenuTests
         Dim closes As Integer
         ShellContextMenu.Show(menu, Nothing, New Point(100, 100), New List(Of ToolStripDropDown), Sub() closes += 1)
         menu.Close(ToolStripDropDownCloseReason.Keyboard)
-        WaitForDisposal(menu)
+        Pump(Function() menu.IsDisposed)
         Assert.Equal(0, closes)
         Assert.True(menu.IsDisposed)
     End Sub

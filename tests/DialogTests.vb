@@ -1,12 +1,6 @@
-Imports System.Runtime.Serialization
 Imports System.Threading
 
 Public Class DialogTests
-
-    ' Made without its constructor, which would start the whole app; the question needs none of it.
-    Private Shared Function Controller() As AppController
-        Return CType(FormatterServices.GetUninitializedObject(GetType(AppController)), AppController)
-    End Function
 
     ''' <summary>Acts on the window open last, from a timer that ticks inside a dialog's modal loop.</summary>
     Private Shared Function WhenWindowOpens(act As Action(Of Form)) As IDisposable
@@ -55,11 +49,7 @@ Public Class DialogTests
                 Notifier.Initialize()
                 Notifier.PostNewApp(app)
                 Application.OpenForms.Cast(Of Form)().Last().Controls.OfType(Of Button)().First(Function(b) b.Text = "Add to Menu").PerformClick()
-                Dim deadline = Date.Now.AddSeconds(5)
-                Do Until LibraryStore.Library.Root.AllItems().Any() OrElse Date.Now > deadline
-                    Application.DoEvents()
-                    Thread.Sleep(10)
-                Loop
+                Pump(Function() LibraryStore.Library.Root.AllItems().Any())
                 Assert.Equal(app.Target, LibraryStore.Library.Root.AllItems().Single().Path)
             Finally
                 For Each f In Application.OpenForms.Cast(Of Form)().ToList()

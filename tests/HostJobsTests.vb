@@ -33,14 +33,6 @@ Public Class HostJobsTests
         End Sub
     End Class
 
-    Private Shared Sub Pump(done As Func(Of Boolean), Optional seconds As Double = 5)
-        Dim deadline = Date.UtcNow.AddSeconds(seconds)
-        Do Until done() OrElse Date.UtcNow > deadline
-            Application.DoEvents()
-            Thread.Sleep(10)
-        Loop
-    End Sub
-
     ''' <summary>A private field, or the property a WithEvents field becomes.</summary>
     Private Shared Function Field(owner As Object, name As String) As Object
         Const flags = BindingFlags.NonPublic Or BindingFlags.Instance

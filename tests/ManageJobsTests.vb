@@ -1,16 +1,6 @@
-Imports System.Runtime.Serialization
 
 ''' <summary>The commands menu, the Manage Menu window, the About window and the Help menu, opened as the app opens them.</summary>
 Public Class ManageJobsTests
-
-    ' Made without its constructor, which would start the whole app; these commands need none of it.
-    Private Shared Function Controller() As AppController
-        Return CType(FormatterServices.GetUninitializedObject(GetType(AppController)), AppController)
-    End Function
-
-    Private Shared Function All(root As Control) As IEnumerable(Of Control)
-        Return root.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(All(c)))
-    End Function
 
     Private Shared Function Texts(items As IEnumerable) As String()
         Return items.OfType(Of ToolStripMenuItem)().Select(Function(i) i.Text).ToArray()

@@ -4,16 +4,6 @@ Imports System.Threading
 ''' <summary>Launching, browsing a folder link and searching, through the shown apps menu.</summary>
 Public Class MenuJobsTests
 
-    ''' <summary>Runs the message loop until done holds, at most 5 s.</summary>
-    Private Shared Function Pump(done As Func(Of Boolean)) As Boolean
-        Dim deadline = Date.Now.AddSeconds(5)
-        Do Until done() OrElse Date.Now > deadline
-            Application.DoEvents()
-            Thread.Sleep(10)
-        Loop
-        Return done()
-    End Function
-
     ''' <summary>Shows the apps menu over items, the test thread playing the UI thread.</summary>
     Private Shared Sub WithMenu(items As LibraryItem(), act As Action(Of AppsMenu), Optional search As Boolean = False)
         Dim before = SynchronizationContext.Current

@@ -12,7 +12,7 @@ Public Class SettingsFormTests
                 AppCatalog.Start()
                 form.Show()
                 Dim count = All(form).OfType(Of Label)().Single(Function(l) l.Text.Contains("installed apps"))
-                Assert.True(PumpUntil(Function() count.Text = "1 installed apps found."))
+                Assert.True(Pump(Function() count.Text = "1 installed apps found.", 20))
 
                 Dim refresh = All(form).OfType(Of Button)().Single(Function(b) b.Text = "Re&fresh Now")
                 Dim page As Control = refresh
@@ -23,7 +23,7 @@ Public Class SettingsFormTests
                 refresh.PerformClick()
                 Assert.StartsWith("Looking for installed apps", count.Text)
 
-                Assert.True(PumpUntil(Function() count.Text = "1 installed apps found."))
+                Assert.True(Pump(Function() count.Text = "1 installed apps found.", 20))
             Finally
                 AppCatalog.Stop()
                 AppCatalog.ProgramFoldersOverride = Nothing
@@ -31,18 +31,5 @@ Public Class SettingsFormTests
             End Try
         End Using
     End Sub
-
-    Private Shared Function All(root As Control) As IEnumerable(Of Control)
-        Return root.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(All(c)))
-    End Function
-
-    Private Shared Function PumpUntil(done As Func(Of Boolean)) As Boolean
-        Dim deadline = Date.UtcNow.AddSeconds(20)
-        While Not done() AndAlso Date.UtcNow < deadline
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        End While
-        Return done()
-    End Function
 
 End Class

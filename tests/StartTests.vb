@@ -15,11 +15,7 @@ Public Class StartTests
                                     End Sub)
 
         Dim sent = Task.Run(Function() InstanceChannel.TrySend({"--settings", "a b"}))
-        Dim until = Date.UtcNow.AddSeconds(10)
-        While received Is Nothing AndAlso Date.UtcNow < until
-            Application.DoEvents()
-            Thread.Sleep(20)
-        End While
+        Pump(Function() received IsNot Nothing, 10)
 
         Assert.True(sent.Result)
         Assert.Equal({"--settings", "a b"}, received)
