@@ -47,7 +47,7 @@ Public Class LibraryItem
 
     Public ReadOnly Property IsFileSystemItem As Boolean
         Get
-            ' Unknown kinds count as file system items together with files and folders.
+            ' Applications count as file system items together with files and folders.
             Return Kind = ItemKind.Application OrElse Kind = ItemKind.File OrElse Kind = ItemKind.Folder
         End Get
     End Property

@@ -254,10 +254,9 @@ Public NotInheritable Class UpdateService
                                Return signer.VerifySignature(sig)
                            End Function
             Return verifies("SHA-256withECDSA") OrElse verifies("SHA-256withPLAIN-ECDSA")
-        Catch ex As FormatException
-            AppLog.Caught(ex)
         Catch ex As Exception
-            ' BouncyCastle reports an unreadable key or signature with other exception types.
+            ' Bad base64 throws FormatException; BouncyCastle reports an unreadable key or
+            ' signature with exception types of its own.
             AppLog.Caught(ex)
         End Try
         Return False
