@@ -39,7 +39,8 @@ Public Class MenuJobsTests
             Sub(menu)
                 menu.Strip.Items(0).PerformClick()
                 Assert.False(menu.Strip.Visible)
-                Dim toast = Function() Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Controls.Count > 1)
+                ' The toast with the item's actions; a notice left over from another test has none.
+                Dim toast = Function() Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Controls.OfType(Of Button)().Any())
                 Assert.True(Pump(Function() toast() IsNot Nothing))
                 Assert.Equal("""Gone"" can’t be found", toast().Controls(0).Text)
                 toast().Controls.OfType(Of Button)().Single(Function(b) b.Text = "Remove from Menu").PerformClick()
