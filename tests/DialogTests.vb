@@ -2,12 +2,14 @@ Imports System.Threading
 
 Public Class DialogTests
 
-    ''' <summary>Acts on the window open last, from a timer that ticks inside a dialog's modal loop.</summary>
+    ''' <summary>Acts on a dialog once one opens, from a timer that ticks inside its modal loop.</summary>
     Private Shared Function WhenWindowOpens(act As Action(Of Form)) As IDisposable
         Dim timer As New System.Windows.Forms.Timer() With {.Interval = 200}
         AddHandler timer.Tick, Sub()
+                                   Dim dialog = OpenDialog()
+                                   If dialog Is Nothing Then Return
                                    timer.Stop()
-                                   act(Application.OpenForms.Cast(Of Form)().Last())
+                                   act(dialog)
                                End Sub
         timer.Start()
         Return timer

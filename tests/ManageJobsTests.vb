@@ -86,7 +86,8 @@ Public Class ManageJobsTests
             Dim shown As New List(Of String), ticks = 0
             AddHandler timer.Tick,
                 Sub()
-                    Dim dialog = Application.OpenForms.Cast(Of Form)().Last()
+                    Dim dialog = OpenDialog()
+                    If dialog Is Nothing Then Return
                     shown = All(dialog).OfType(Of Label)().Select(Function(l) l.Text).ToList()
                     ticks += 1
                     If Not shown.Contains("Checking for updates…") OrElse ticks > 50 Then timer.Stop() : dialog.Close()

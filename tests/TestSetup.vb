@@ -38,6 +38,11 @@ Public Module TestKit
         Return CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(AppController)), AppController)
     End Function
 
+    ''' <summary>The modal dialog open last, if any; a toast or other window still open from another test is passed over.</summary>
+    Public Function OpenDialog() As Form
+        Return Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Modal)
+    End Function
+
     ''' <summary>Every control inside <paramref name="root"/>, depth-first.</summary>
     Public Function All(root As Control) As IEnumerable(Of Control)
         Return root.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(All(c)))
