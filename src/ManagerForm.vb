@@ -549,10 +549,11 @@ Public Class ManagerForm
 
     ' Each icon is added once per key to an ImageList; an icon that loads later
     ' replaces its placeholder when it arrives.
-    Private Function ImageKeyFor(images As ImageList, source As IconSource, px As Integer) As String
-        Dim key As String = source.Key(px)
+    Private Function ImageKeyFor(images As ImageList, source As IconSource, px As Integer, Optional key As String = Nothing) As String
+        If key Is Nothing Then key = source.Key(px)
         ' The key comes from the source and the pixel size, so repeated rows and rebuilds reuse
-        ' one image instead of adding another.
+        ' one image instead of adding another; the large list is given the small list's key,
+        ' which is the one a row carries in every view.
         If Not images.Images.ContainsKey(key) Then
             Dim bmp As Bitmap = IconProvider.GetImage(source, px,
                                                       Sub(b)
@@ -884,10 +885,10 @@ Public Class ManagerForm
         li.ToolTipText = String.Join(Environment.NewLine, {locationText, status}.Where(Function(t) t.Length > 0))
 
         If rowIcon IsNot Nothing Then
-            ' The large image list is filled as well, for the Large Icons and Tiles views; the key
-            ' returned here is not needed.
-            ImageKeyFor(_largeImages, rowIcon, _largePx)
             li.ImageKey = ImageKeyFor(_smallImages, rowIcon, _smallPx)
+            ' The large image list is filled as well, for the Large Icons and Tiles views, under
+            ' the same key, since those views look the row's ImageKey up in it.
+            ImageKeyFor(_largeImages, rowIcon, _largePx, li.ImageKey)
         End If
         _list.Items.Add(li)
     End Sub

@@ -60,6 +60,23 @@ Public Class ManageJobsTests
     End Sub
 
     <Fact>
+    Public Sub ManageMenuShowsEachRowsIconInLargeIconsAndDetails()
+        Using New ScratchRegistry()
+            LibraryStore.Library.Root.Items.Add(LibraryEditing.ItemFromUrl("a.example"))
+            Choose(Commands(), "&Manage Menu…")
+            Using form = Application.OpenForms.OfType(Of ManagerForm)().Single()
+                Dim list = All(form).OfType(Of ListView)().Single()
+                Dim view = form.MainMenuStrip.Items.OfType(Of ToolStripMenuItem)().SelectMany(Function(m) m.DropDownItems.Cast(Of Object))
+                Dim row = list.Items.Cast(Of ListViewItem)().Single(Function(r) r.Text = "a.example")
+                Choose(view, "&Large Icons")
+                Assert.True(list.LargeImageList.Images.ContainsKey(row.ImageKey))
+                Choose(view, "&Details")
+                Assert.True(list.SmallImageList.Images.ContainsKey(row.ImageKey))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AboutShowsVersionCopyrightAndLinksInOneWindow()
         Using New ScratchRegistry()
             Dim app = Controller()
