@@ -257,7 +257,12 @@ Partial Public Class AppController
 
     Public Sub ShowCommandsMenu()
         Dim strip = BuildCommandsMenu()
-        AddHandler strip.Closed, Sub() _host.BeginInvoke(Sub() strip.Dispose())
+        AddHandler strip.Closed, Sub() _host.BeginInvoke(Sub()
+                                                             ' The strip leaves its first item's bold font to be disposed here.
+                                                             Dim bold = strip.Items(0).Font
+                                                             strip.Dispose()
+                                                             bold.Dispose()
+                                                         End Sub)
         PopUp(strip, MenuOrigin.Tray)
     End Sub
 
@@ -267,7 +272,8 @@ Partial Public Class AppController
         ' Posted so the apps menu opens after this click has been handled, not while the commands
         ' strip is still handling it.
         Dim openMenu = strip.Items.Add("&Open the Menu", Nothing, Sub() _host.BeginInvoke(Sub() ShowAppsMenu(MenuOrigin.Cursor)))
-        ' This bold font belongs to the item. AddCommandsSubmenu disposes it with the item.
+        ' This bold font belongs to the item. ShowCommandsMenu and AddCommandsSubmenu dispose it
+        ' with the item.
         openMenu.Font = New Font(openMenu.Font, FontStyle.Bold)
         strip.Items.Add("&Manage Menu…", Nothing, Sub() ShowManager())
         strip.Items.Add("&Settings…", Nothing, AddressOf ShowSettings)
@@ -455,8 +461,8 @@ Partial Public Class AppController
         For Each openForm In Application.OpenForms.Cast(Of Form)().ToList()
             If openForm Is _host Then Continue For
             Try
-                ' CloseWithoutAsking comes before Close so the manager doesn't stop the exit with
-                ' a question.
+                ' CloseWithoutAsking closes the manager without its question, so it doesn't stop
+                ' the exit; the Close after it then finds the window closed.
                 If TypeOf openForm Is ManagerForm Then CType(openForm, ManagerForm).CloseWithoutAsking()
                 openForm.Close()
             Catch ex As Exception

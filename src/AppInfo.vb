@@ -129,8 +129,9 @@ Public NotInheritable Class AppInfo
 		Catch ex As Exception
 			AppLog.Caught(ex)
 		End Try
-		' If the resource is missing or unreadable, this returns the cached icon.
-		Return AppIcon()
+		' If the resource is missing or unreadable, this returns a copy of the cached icon, so a
+		' caller that disposes it, as AppBitmap does, leaves the cached one intact.
+		Return DirectCast(AppIcon().Clone, Drawing.Icon)
 	End Function
 
 	''' <summary>

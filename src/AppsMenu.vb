@@ -929,13 +929,15 @@ Public Class AppsMenu
         For Each folder In folders
             Dim items As List(Of FolderEntry)
             Dim cached As KeyValuePair(Of Date, List(Of FolderEntry)) = Nothing
-            ' The cache is shared by all menus and written from background threads. An entry
-            ' younger than 2 minutes is reused and an older one is rescanned.
-            If LinkedCache.TryGetValue(folder, cached) AndAlso (Date.UtcNow - cached.Key).TotalMinutes < LinkedCacheMinutes Then
+            ' The cache is shared by all menus and written from background threads, with an entry
+            ' per folder and hidden-files setting. An entry younger than 2 minutes is reused and an
+            ' older one is rescanned.
+            Dim cacheKey = folder & "|" & showHidden.ToString()
+            If LinkedCache.TryGetValue(cacheKey, cached) AndAlso (Date.UtcNow - cached.Key).TotalMinutes < LinkedCacheMinutes Then
                 items = cached.Value
             Else
                 items = ScanTree(folder, showHidden)
-                LinkedCache(folder) = New KeyValuePair(Of Date, List(Of FolderEntry))(Date.UtcNow, items)
+                LinkedCache(cacheKey) = New KeyValuePair(Of Date, List(Of FolderEntry))(Date.UtcNow, items)
             End If
             For Each e In items
                 Dim name = Normalize(e.Name)

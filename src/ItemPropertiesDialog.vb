@@ -13,6 +13,8 @@ Public Class ItemPropertiesDialog
     ''' as it stands.
     ''' </summary>
     Private _iconData As Byte()
+    ''' <summary>Counts the status probes started, so only the latest one sets the label.</summary>
+    Private _probeCount As Integer
     Private ReadOnly _picture As New PictureBox() With {
         .SizeMode = PictureBoxSizeMode.CenterImage, .Margin = New Padding(0, 0, 12, 0)}
     Private ReadOnly _name As New TextBox() With {.Width = 340}
@@ -191,10 +193,13 @@ Public Class ItemPropertiesDialog
         ' Copies the path so the background task doesn't read the item.
         Dim path = item.Path
         ' The probe runs off the UI thread, and the continuation runs on the UI context so it
-        ' can set the label. A result that arrives after the dialog closes is dropped.
+        ' can set the label. A result that arrives after the dialog closes, or after a later
+        ' probe has started, is dropped.
+        _probeCount += 1
+        Dim probe = _probeCount
         Task.Run(Function() SafeIO.Probe(path, 2500)).ContinueWith(
             Sub(t)
-                If IsDisposed Then Return
+                If IsDisposed OrElse probe <> _probeCount Then Return
                 Select Case t.Result
                     Case PathState.Exists
                         _status.Text = "Available"

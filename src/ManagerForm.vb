@@ -241,9 +241,10 @@ Public Class ManagerForm
     ' ================================================================ closing
 
     ''' <summary>Closes the window without the "keep running?" question, for the
-    ''' exit and the settings Restore, which quits on purpose.</summary>
+    ''' exit, which quits on purpose.</summary>
     Public Sub CloseWithoutAsking()
         _skipCloseQuestion = True
+        Close()
     End Sub
 
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
@@ -541,8 +542,12 @@ Public Class ManagerForm
     End Sub
 
     Private Sub RefreshNow()
-        ' The icon cache is cleared first, so the rebuild loads every icon afresh.
+        ' The icon cache and the image lists are cleared first, so the rebuild loads every icon
+        ' afresh.
         IconProvider.ClearCache()
+        _smallImages.Images.Clear()
+        _largeImages.Images.Clear()
+        _treeImages.Images.Clear()
         AppCatalog.Refresh()
         RebuildTree()
     End Sub

@@ -264,8 +264,9 @@ Public NotInheritable Class SafeIO
             Dim leaf = IO.Path.GetFileName(expanded) ' filename or the leaf directory name
             ' Blank input comes back as the expanded text.
             If String.IsNullOrEmpty(leaf) Then Return expanded
-            ' Probing a directory under a timeout could block when we get here from UI
-            If Directory.Exists(expanded) Then Return leaf
+            ' The folder check runs under a timeout, as this can be reached from the UI thread; no
+            ' answer within 1.5 s counts as not a folder.
+            If WithTimeout(Function() Directory.Exists(expanded), 1500, False) Then Return leaf
             ' Folder names skip DisplayNameForFile, so a folder such as "v1.2" keeps its whole
             ' name.
             Return DisplayNameForFile(leaf)

@@ -93,9 +93,15 @@ Public NotInheritable Class UpdateUi
         ' A skipped version is still shown here, because the user asked for it.
         If update Is Nothing OrElse _busy Then Return
 
-        Dim chosen As AvailableUpdate = Nothing
-        ShowDialog(owner, OfferPage(update, Sub() chosen = update))
-        If chosen IsNot Nothing Then Install(chosen, owner)
+        ' The guard stays set while the offer is open, so no check or second offer starts beside it.
+        _busy = True
+        Try
+            Dim chosen As AvailableUpdate = Nothing
+            ShowDialog(owner, OfferPage(update, Sub() chosen = update))
+            If chosen IsNot Nothing Then Install(chosen, owner)
+        Finally
+            _busy = False
+        End Try
     End Sub
 
     Private Shared Function OfferPage(update As AvailableUpdate, onInstall As Action) As TaskDialogPage

@@ -55,6 +55,8 @@ Public Class ManageJobsTests
                 Assert.Equal({b}, root.Items)
                 run("&New Folder", Nothing)
                 Assert.Equal("New Folder", root.Subfolders.Single().Name)
+                form.CloseWithoutAsking() ' as the exit closes it
+                Assert.True(form.IsDisposed)
             End Using
         End Using
     End Sub
@@ -112,6 +114,33 @@ Public Class ManageJobsTests
             timer.Start()
             Choose(items, "Check for &Updates…")
             Assert.Contains("Couldn’t check for updates", shown)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NoCheckStartsWhileAnUpdateOfferIsOpen()
+        Using scratch As New ScratchRegistry(), asker As New Timer() With {.Interval = 100}, closer As New Timer() With {.Interval = 100}
+            Settings.UpdateSource = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N")) ' a folder without an update
+            Dim isOffer = Function(f As Form) All(f).OfType(Of Label)().Any(Function(l) l.Text = "Version 9.1.0 is available")
+            ' One timer asks for a check from inside the offer; the other notes and closes any other dialog that opens.
+            Dim otherDialog = False
+            AddHandler closer.Tick, Sub()
+                                        Dim dialog = OpenDialog()
+                                        If dialog Is Nothing OrElse isOffer(dialog) Then Return
+                                        otherDialog = True
+                                        dialog.Close()
+                                    End Sub
+            AddHandler asker.Tick, Sub()
+                                       Dim dialog = OpenDialog()
+                                       If dialog Is Nothing Then Return
+                                       asker.Stop()
+                                       UpdateUi.CheckNow(dialog)
+                                       dialog.Close()
+                                   End Sub
+            asker.Start()
+            closer.Start()
+            UpdateUi.ShowOffer(New AvailableUpdate With {.Version = New Version(9, 1, 0)}, Nothing)
+            Assert.False(otherDialog)
         End Using
     End Sub
 
