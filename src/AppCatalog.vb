@@ -381,9 +381,9 @@ Public NotInheritable Class AppCatalog
         End If
         ' Executables and scripts, and targets without an extension, are
         ' programs; anything else, such as a document, is not.
-        Dim ext2 = Path.GetExtension(target)
+        Dim targetExt = Path.GetExtension(target)
         ' A target with no extension counts as a program.
-        Return ext2.Length = 0 OrElse AppExtensions.Contains(ext2)
+        Return targetExt.Length = 0 OrElse AppExtensions.Contains(targetExt)
     End Function
 
     ''' <summary>True when the address is missing or is a web, file or mail address.</summary>

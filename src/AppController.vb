@@ -298,15 +298,15 @@ Partial Public Class AppController
     ''' takes up no more room than one item.
     ''' </summary>
     Public Sub AddCommandsSubmenu(strip As ContextMenuStrip)
-        Dim sub_ As New ToolStripMenuItem(AppInfo.ProductName)
-        sub_.DropDown = BuildCommandsMenu()
+        Dim submenu As New ToolStripMenuItem(AppInfo.ProductName)
+        submenu.DropDown = BuildCommandsMenu()
         ' Drop the “Open the Menu” item at the top of the submenu.
-        Dim header = sub_.DropDown.Items(0)
-        sub_.DropDown.Items.RemoveAt(0)
+        Dim header = submenu.DropDown.Items(0)
+        submenu.DropDown.Items.RemoveAt(0)
         header.Font?.Dispose()
         header.Dispose()
         strip.Items.Add(New ToolStripSeparator())
-        strip.Items.Add(sub_)
+        strip.Items.Add(submenu)
     End Sub
 
     Public Sub PopUp(strip As ContextMenuStrip, origin As MenuOrigin)

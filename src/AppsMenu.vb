@@ -165,15 +165,15 @@ Public Class AppsMenu
     Private Function FolderItems(folder As LibraryFolder, isRoot As Boolean,
                                  installed As List(Of ToolStripItem)) As List(Of ToolStripItem)
         ' Lookup of this level's subfolders and items by id.
-        Dim subs As New Dictionary(Of Guid, LibraryFolder)
+        Dim subfoldersById As New Dictionary(Of Guid, LibraryFolder)
         For Each sf In folder.Subfolders
             ' On a duplicate id the first subfolder wins. Items below follow the same rule.
-            If Not subs.ContainsKey(sf.Id) Then subs(sf.Id) = sf
+            If Not subfoldersById.ContainsKey(sf.Id) Then subfoldersById(sf.Id) = sf
         Next
 
-        Dim its As New Dictionary(Of Guid, LibraryItem)
+        Dim itemsById As New Dictionary(Of Guid, LibraryItem)
         For Each it In folder.Items
-            If Not its.ContainsKey(it.Id) Then its(it.Id) = it
+            If Not itemsById.ContainsKey(it.Id) Then itemsById(it.Id) = it
         Next
 
         ' The layout, rendered: entries whose id is not found are skipped,
@@ -184,10 +184,10 @@ Public Class AppsMenu
                 Select Case e.Kind
                     Case LayoutKind.Folder
                         Dim sf As LibraryFolder = Nothing
-                        If subs.TryGetValue(e.Id, sf) Then entries.Add(MakeFolderItem(sf))
+                        If subfoldersById.TryGetValue(e.Id, sf) Then entries.Add(MakeFolderItem(sf))
                     Case LayoutKind.Item
                         Dim it As LibraryItem = Nothing
-                        If its.TryGetValue(e.Id, it) Then entries.Add(MakeItem(it))
+                        If itemsById.TryGetValue(e.Id, it) Then entries.Add(MakeItem(it))
                     Case LayoutKind.Separator
                         entries.Add(New ToolStripSeparator())
                     Case LayoutKind.InstalledApps
@@ -197,8 +197,8 @@ Public Class AppsMenu
                 AppLog.Caught(ex)
                 ' An unexpected breakage degrades to one disabled notice at
                 ' this entry's place instead of killing the whole menu.
-                Dim raw As String = If(e.Kind = LayoutKind.Item AndAlso its.ContainsKey(e.Id),
-                                       its(e.Id).DisplayName, "")
+                Dim raw As String = If(e.Kind = LayoutKind.Item AndAlso itemsById.ContainsKey(e.Id),
+                                       itemsById(e.Id).DisplayName, "")
                 entries.Add(New ToolStripMenuItem(If(raw.Length > 0,
                             Escape(raw) & " (can’t be shown)", "(Can’t be shown)")) With {.Enabled = False})
             End Try
@@ -828,27 +828,27 @@ Public Class AppsMenu
         Dim shownPaths As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         ' Search the WHOLE library tree, not just the root's direct children.
         Const Cap = 60
-        Dim budget = 0
+        Dim libraryCount = 0
         Dim stack As New Stack(Of KeyValuePair(Of LibraryFolder, String))
         stack.Push(New KeyValuePair(Of LibraryFolder, String)(_visibleRoot, ""))
         ' The cap is checked once per popped folder, so the library part can pass 60 by the
         ' matches of the folder being scanned. The traversal is depth-first and
         ' last-in-first-out, so sibling folders come out in reverse order.
-        While stack.Count > 0 AndAlso budget < Cap
+        While stack.Count > 0 AndAlso libraryCount < Cap
             Dim entry = stack.Pop()
             For Each subFolder In entry.Key.Subfolders
                 Dim place = If(entry.Value.Length = 0, subFolder.Name, entry.Value & " › " & subFolder.Name)
                 If contains(subFolder.Name) Then
                     ' The subtitle is the parent path; hits at the root get none.
                     Dim mi = MakeFolderItem(subFolder) : SetSubtitle(mi, entry.Value) : list.Add(mi)
-                    budget += 1
+                    libraryCount += 1
                 End If
                 stack.Push(New KeyValuePair(Of LibraryFolder, String)(subFolder, place))
             Next
             For Each it In entry.Key.Items
                 If contains(it.DisplayName) Then
                     Dim mi = MakeItem(it) : SetSubtitle(mi, entry.Value) : list.Add(mi) : shownPaths.Add(it.Path)
-                    budget += 1
+                    libraryCount += 1
                 End If
             Next
         End While
@@ -867,19 +867,19 @@ Public Class AppsMenu
         Next
         ' Every content-browsing item anywhere in the visible tree counts, with expanded
         ' paths, once each.
-        Dim lfFolders = _visibleRoot.AllItems().Where(Function(i) i.BrowsesContents).
+        Dim linkedFolders = _visibleRoot.AllItems().Where(Function(i) i.BrowsesContents).
             Select(Function(i) SafeIO.ExpandPath(i.Path)).Distinct(StringComparer.OrdinalIgnoreCase).ToList()
         ' With linked folders pending, "No results" is left to the continuation, which adds it
         ' only if that search finds nothing too.
-        If list.Count = 0 AndAlso lfFolders.Count = 0 Then list.Add(New ToolStripMenuItem("No results") With {.Enabled = False})
+        If list.Count = 0 AndAlso linkedFolders.Count = 0 Then list.Add(New ToolStripMenuItem("No results") With {.Enabled = False})
         ReplaceEntries(list, True)
         ' Linked Folders searched on a background thread.
-        If lfFolders.Count > 0 Then
+        If linkedFolders.Count > 0 Then
             Dim gen = _searchGeneration
             ' Read here on the UI thread and passed in, so the background scan does not touch
             ' Settings.
             Dim showHidden = Settings.LinkedFoldersShowHidden
-            Task.Run(Function() SearchLinkedFolders(lfFolders, words, showHidden)).
+            Task.Run(Function() SearchLinkedFolders(linkedFolders, words, showHidden)).
                 ContinueWith(Sub(t)
                                  ' Each RunSearch bumps _searchGeneration, so a scan that
                                  ' finishes after the user typed more is dropped rather than
@@ -973,16 +973,16 @@ Public Class AppsMenu
             ' One unreadable directory is logged and skipped; the scan continues with the
             ' queue.
             Try
-                For Each sys In New DirectoryInfo(dir.Key).EnumerateFileSystemInfos("*", eo)
-                    Dim isDir = (sys.Attributes And FileAttributes.Directory) = FileAttributes.Directory
+                For Each info In New DirectoryInfo(dir.Key).EnumerateFileSystemInfos("*", eo)
+                    Dim isDir = (info.Attributes And FileAttributes.Directory) = FileAttributes.Directory
                     results.Add(New FolderEntry With {
-                            .Name = If(isDir, sys.Name, SafeIO.DisplayNameForFile(sys.Name)),
-                            .FullPath = sys.FullName, .IsDirectory = isDir})
+                            .Name = If(isDir, info.Name, SafeIO.DisplayNameForFile(info.Name)),
+                            .FullPath = info.FullName, .IsDirectory = isDir})
                     ' Directories at depth 0 to 5 are enumerated, so entries reach six levels
                     ' below the root. Reparse points are listed but not entered, which keeps
                     ' junction or link cycles from looping.
-                    If isDir AndAlso dir.Value < MaxDepth AndAlso (sys.Attributes And FileAttributes.ReparsePoint) = 0 Then
-                        queue.Enqueue(New KeyValuePair(Of String, Integer)(sys.FullName, dir.Value + 1))
+                    If isDir AndAlso dir.Value < MaxDepth AndAlso (info.Attributes And FileAttributes.ReparsePoint) = 0 Then
+                        queue.Enqueue(New KeyValuePair(Of String, Integer)(info.FullName, dir.Value + 1))
                     End If
                     If results.Count >= MaxResults Then Exit For
                 Next
@@ -1033,7 +1033,7 @@ Public Class AppsMenu
         _searchTimer?.Dispose()
         ' Normal entries that are currently out of the strip (replaced by
         ' results) would not be disposed with it.
-        Dim keep As New List(Of ToolStripDropDown)
+        Dim dropDowns As New List(Of ToolStripDropDown)
         If _normalItems IsNot Nothing Then
             For Each i In _normalItems
                 ' Normal entries replaced by results have no owner and would not be disposed
@@ -1044,9 +1044,9 @@ Public Class AppsMenu
         Try
             ' Submenu dropdowns are collected before the strip is disposed, then disposed
             ' after it.
-            CollectDropDowns(Strip.Items.Cast(Of ToolStripItem)(), keep)
-            If _normalItems IsNot Nothing Then CollectDropDowns(_normalItems, keep)
-            CollectDropDowns(_resultItems, keep)
+            CollectDropDowns(Strip.Items.Cast(Of ToolStripItem)(), dropDowns)
+            If _normalItems IsNot Nothing Then CollectDropDowns(_normalItems, dropDowns)
+            CollectDropDowns(_resultItems, dropDowns)
         Catch ex As Exception
             AppLog.Caught(ex)
         End Try
@@ -1054,7 +1054,7 @@ Public Class AppsMenu
             If i.Owner Is Nothing Then i.Dispose()
         Next
         Strip.Dispose()
-        For Each dd In keep
+        For Each dd In dropDowns
             Try
                 dd.Dispose()
             Catch ex As Exception

@@ -39,8 +39,8 @@ Public Class FolderPickerDialog
         _tree.AccessibleName = "Menu folders"
         grid.Controls.Add(_tree, 0, 1)
 
-        Dim newfld = DialogKit.NewButton("&New Folder")
-        SetTip(Me, newfld,
+        Dim newFolderButton = DialogKit.NewButton("&New Folder")
+        SetTip(Me, newFolderButton,
                "Make a new folder inside the selected one.")
 
         Dim ok = DialogKit.NewButton("OK", DialogResult.OK)
@@ -57,10 +57,10 @@ Public Class FolderPickerDialog
         row.ColumnStyles.Add(
             New ColumnStyle(SizeType.AutoSize))
 
-        row.Controls.Add(newfld, 0, 0)
-        Dim k = DialogKit.ButtonRow(ok, cancel)
-        k.Margin = Padding.Empty
-        row.Controls.Add(k, 1, 0)
+        row.Controls.Add(newFolderButton, 0, 0)
+        Dim buttonRow = DialogKit.ButtonRow(ok, cancel)
+        buttonRow.Margin = Padding.Empty
+        row.Controls.Add(buttonRow, 1, 0)
 
         grid.Controls.Add(row, 0, 2)
 
@@ -80,19 +80,19 @@ Public Class FolderPickerDialog
         'Filling the tree from the library
 
         'Tree Top
-        Dim fold = AddNode(_tree.Nodes, LibraryStore.Library.Root,
+        Dim rootNode = AddNode(_tree.Nodes, LibraryStore.Library.Root,
                            excludeFolder, True)
         ' The top level starts expanded and selected, so OK with no click returns the top of the
         ' menu.
-        fold.Expand()
-        _tree.SelectedNode = fold
+        rootNode.Expand()
+        _tree.SelectedNode = rootNode
 
         'Event handlers
         'Create a new folder in the selected folder
-        AddHandler newfld.Click,
+        AddHandler newFolderButton.Click,
          Sub()
              ' With nothing selected, the new folder goes under the top level.
-             Dim parent = If(_tree.SelectedNode, fold)
+             Dim parent = If(_tree.SelectedNode, rootNode)
              Dim parentFolder = LibraryStore.Library.Root.FindFolder( _
                                 CType(parent.Tag, Guid))
              ' An id no longer in the library makes no folder.

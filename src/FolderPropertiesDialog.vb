@@ -58,19 +58,19 @@ Public Class FolderPropertiesDialog
         Else
             Dim iconRow As New FlowLayoutPanel() With {.AutoSize = True, .WrapContents = False, .Margin = Padding.Empty}
             Dim changeIconButton = DialogKit.NewButton("Change &Icon…", DialogResult.None)
-            Dim usePicture = DialogKit.NewButton("Use a &Picture…", DialogResult.None)
-            Dim useDefault = DialogKit.NewButton("&Default Icon", DialogResult.None)
-            iconRow.Controls.AddRange(New Control() {changeIconButton, usePicture, useDefault})
+            Dim usePictureButton = DialogKit.NewButton("Use a &Picture…", DialogResult.None)
+            Dim useDefaultButton = DialogKit.NewButton("&Default Icon", DialogResult.None)
+            iconRow.Controls.AddRange(New Control() {changeIconButton, usePictureButton, useDefaultButton})
             DialogKit.AddRow(grid, "Icon:", iconRow)
             DialogKit.AddRow(grid, Nothing, _hidden)
             DialogKit.SetTip(Me, changeIconButton, "Choose an icon from an app, a DLL or an icon file.")
-            DialogKit.SetTip(Me, usePicture, "Use a picture (PNG, JPEG and others) as the icon.")
-            DialogKit.SetTip(Me, useDefault, "Go back to the standard folder icon.")
+            DialogKit.SetTip(Me, usePictureButton, "Use a picture (PNG, JPEG and others) as the icon.")
+            DialogKit.SetTip(Me, useDefaultButton, "Go back to the standard folder icon.")
             DialogKit.SetTip(Me, _hidden,
                 "Keep the folder, but leave it out of the menu. Hold Shift when opening the menu to see it.")
             AddHandler changeIconButton.Click, Sub() ChangeIcon()
-            AddHandler usePicture.Click, Sub() UseImage()
-            AddHandler useDefault.Click, Sub() UseDefaultIcon()
+            AddHandler usePictureButton.Click, Sub() UseImage()
+            AddHandler useDefaultButton.Click, Sub() UseDefaultIcon()
         End If
 
         _picture.AccessibleName = "Icon"

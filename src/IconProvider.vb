@@ -209,10 +209,10 @@ Public NotInheritable Class IconProvider
             Case IconSourceKind.Data
                 ' Undecodable data is not cached under key, so every call decodes it again and
                 ' returns the fallback.
-                Dim cooked As Bitmap = IconTools.FromBytes(source.Data)
-                If cooked IsNot Nothing Then
-                    Dim scaled = IconTools.Scale(cooked, size)
-                    cooked.Dispose()
+                Dim decoded As Bitmap = IconTools.FromBytes(source.Data)
+                If decoded IsNot Nothing Then
+                    Dim scaled = IconTools.Scale(decoded, size)
+                    decoded.Dispose()
                     SyncLock CacheLock : Store(key, scaled) : End SyncLock
                     Return scaled
                 End If

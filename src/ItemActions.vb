@@ -14,7 +14,7 @@ Public NotInheritable Class ItemActions
 
     ''' <summary>Prefix of the tag that marks a menu entry as a Windows shell verb; the rest of
     ''' the tag names the verb.</summary>
-    Public Const SameAsWindowsVerb As String = "windows-verb:"
+    Public Const WindowsVerbPrefix As String = "windows-verb:"
 
     ''' <summary>Open a target as its primary action. Folders open in the manager; everything
     ''' concrete opens through the Launcher.</summary>
@@ -40,45 +40,44 @@ Public NotInheritable Class ItemActions
     Public Shared Function BuildContextMenu(target As MenuTarget, Optional withWindowsMenu As Boolean = False) As ContextMenuStrip
         Dim menu As New ContextMenuStrip With {.RenderMode = ToolStripRenderMode.ManagerRenderMode, .ShowImageMargin = False}
 
-        Dim options As ToolStripDropDownMenu = menu
         Dim path = target.FileSystemPath()
 
         If target.Kind = TargetKind.LibraryFolder Then
             ' A folder lives only in the manager — no Windows menu and no Properties of the
             ' actual folder.
-            Dim openInFolder = options.Items.Add("&Open in Manage Menu", Nothing, Sub() AppController.Current?.ShowManager(target.Folder.Id, Nothing))
-            openInFolder.Font = New Font(openInFolder.Font, FontStyle.Bold)
-            options.Items.Add(New ToolStripSeparator)
-            options.Items.Add(If(target.Folder.Hidden, "&Show in Menu", "&Hide from Menu"), Nothing, Sub() SetHidden(target, Not target.Folder.Hidden))
-            options.Items.Add("Mo&ve to Folder…", Nothing, Sub() MoveToFolder(target))
+            Dim openInManager = menu.Items.Add("&Open in Manage Menu", Nothing, Sub() AppController.Current?.ShowManager(target.Folder.Id, Nothing))
+            openInManager.Font = New Font(openInManager.Font, FontStyle.Bold)
+            menu.Items.Add(New ToolStripSeparator)
+            menu.Items.Add(If(target.Folder.Hidden, "&Show in Menu", "&Hide from Menu"), Nothing, Sub() SetHidden(target, Not target.Folder.Hidden))
+            menu.Items.Add("Mo&ve to Folder…", Nothing, Sub() MoveToFolder(target))
             Return menu
         End If
 
         If Not withWindowsMenu Then
-            Dim openItem = options.Items.Add("&Open", Nothing, Sub() Open(target))
+            Dim openItem = menu.Items.Add("&Open", Nothing, Sub() Open(target))
             openItem.Font = New Font(openItem.Font, FontStyle.Bold) ' the primary action, set apart
-            If target.CanRunAsAdministrator() Then options.Items.Add("Run as &administrator", Nothing, Sub() Open(target, True))
-            If (path IsNot Nothing) Then options.Items.Add("Open file &location", Nothing, Sub() Launcher.OpenFileLocation(path))
+            If target.CanRunAsAdministrator() Then menu.Items.Add("Run as &administrator", Nothing, Sub() Open(target, True))
+            If (path IsNot Nothing) Then menu.Items.Add("Open file &location", Nothing, Sub() Launcher.OpenFileLocation(path))
         End If
-        options.Items.Add(New ToolStripSeparator)
+        menu.Items.Add(New ToolStripSeparator)
 
         If path IsNot Nothing Then
             ' The tag pairs this entry with the Windows shell verb named after the prefix, here
             ' "copyaspath".
-            options.Items.Add("&Copy Full Path", Nothing, Sub() Launcher.CopyText(path)).Tag = SameAsWindowsVerb & "copyaspath"
+            menu.Items.Add("&Copy Full Path", Nothing, Sub() Launcher.CopyText(path)).Tag = WindowsVerbPrefix & "copyaspath"
         ElseIf target.Kind = TargetKind.LibraryItem AndAlso target.Item.Kind = ItemKind.WebLink Then
-            options.Items.Add("&Copy Address", Nothing, Sub() Launcher.CopyText(target.Item.Path))
+            menu.Items.Add("&Copy Address", Nothing, Sub() Launcher.CopyText(target.Item.Path))
         End If
 
-        options.Items.Add(New ToolStripSeparator)
+        menu.Items.Add(New ToolStripSeparator)
         Select Case target.Kind
             Case TargetKind.LibraryItem
                 ' The label reflects the state at build time, but the new value is computed from
                 ' the item's state at click time.
-                options.Items.Add(If(target.Item.Hidden, "&Show in Menu", "&Hide from Menu"), Nothing, Sub() SetHidden(target, Not target.Item.Hidden))
-                options.Items.Add("Mo&ve to Folder…", Nothing, Sub() MoveToFolder(target))
-                options.Items.Add("&Remove from Menu…", Nothing, Sub() Launcher.RemoveFromMenu(target.Item.Id, True, Nothing))
-                options.Items.Add("&Edit in Manage Menu…", Nothing, Sub()
+                menu.Items.Add(If(target.Item.Hidden, "&Show in Menu", "&Hide from Menu"), Nothing, Sub() SetHidden(target, Not target.Item.Hidden))
+                menu.Items.Add("Mo&ve to Folder…", Nothing, Sub() MoveToFolder(target))
+                menu.Items.Add("&Remove from Menu…", Nothing, Sub() Launcher.RemoveFromMenu(target.Item.Id, True, Nothing))
+                menu.Items.Add("&Edit in Manage Menu…", Nothing, Sub()
                                                                        ' The parent is Nothing when no folder contains the
                                                                        ' item, and the manager is then opened without a
                                                                        ' folder Id.
@@ -89,16 +88,16 @@ Public NotInheritable Class ItemActions
                 ' This is read once when the menu is built. The lambda captures it, so the toggle
                 ' flips the state as it was when the menu opened.
                 Dim hidden = LibraryStore.Library.HiddenInstalledApps.Contains(target.App.Key)
-                options.Items.Add(If(hidden, "&Show in Menu", "&Hide from Menu"), Nothing, Sub() Launcher.HideInstalledApp(target.App.Key, Not hidden))
-                options.Items.Add("A&dd to Menu Folder…", Nothing, Sub() AddToMenuFolder(target, Nothing))
+                menu.Items.Add(If(hidden, "&Show in Menu", "&Hide from Menu"), Nothing, Sub() Launcher.HideInstalledApp(target.App.Key, Not hidden))
+                menu.Items.Add("A&dd to Menu Folder…", Nothing, Sub() AddToMenuFolder(target, Nothing))
             Case TargetKind.FileEntry
-                options.Items.Add("A&dd to Menu Folder…", Nothing, Sub() AddToMenuFolder(target, Nothing))
+                menu.Items.Add("A&dd to Menu Folder…", Nothing, Sub() AddToMenuFolder(target, Nothing))
         End Select
 
         ' Targets with no file on disk have nothing to show Properties for, so they skip it.
         If path IsNot Nothing Then
-            options.Items.Add(New ToolStripSeparator)
-            options.Items.Add("&Properties", Nothing, Sub() Launcher.ShowProperties(path)).Tag = SameAsWindowsVerb & "properties"
+            menu.Items.Add(New ToolStripSeparator)
+            menu.Items.Add("&Properties", Nothing, Sub() Launcher.ShowProperties(path)).Tag = WindowsVerbPrefix & "properties"
         End If
 
         Return menu
@@ -106,8 +105,8 @@ Public NotInheritable Class ItemActions
 
     Private Shared Sub MoveToFolder(target As MenuTarget)
         ' Only a folder hands its own Id to the picker; an item passes Nothing.
-        Dim parent = If(target.Kind = TargetKind.LibraryFolder, CType(target.Folder.Id, Guid?), Nothing)
-        Using picker As New FolderPickerDialog($"Move ""{target.DisplayName}"" to", parent)
+        Dim excludeFolder = If(target.Kind = TargetKind.LibraryFolder, CType(target.Folder.Id, Guid?), Nothing)
+        Using picker As New FolderPickerDialog($"Move ""{target.DisplayName}"" to", excludeFolder)
             ' Cancelling leaves the library untouched.
             If picker.ShowDialog() <> DialogResult.OK Then Return
             Dim folder = LibraryStore.Library.Root.FindFolder(picker.SelectedFolderId)

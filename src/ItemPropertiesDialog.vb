@@ -87,9 +87,9 @@ Public Class ItemPropertiesDialog
 
         Dim buttonsRow As New FlowLayoutPanel() With {.AutoSize = True, .WrapContents = False, .Margin = Padding.Empty}
         Dim changeIconButton = DialogKit.NewButton("Change &Icon…", DialogResult.None)
-        Dim usePicture = DialogKit.NewButton("Use a &Picture…", DialogResult.None)
-        Dim useDefault = DialogKit.NewButton("&Default Icon", DialogResult.None)
-        buttonsRow.Controls.AddRange(New Control() {changeIconButton, usePicture, useDefault})
+        Dim usePictureButton = DialogKit.NewButton("Use a &Picture…", DialogResult.None)
+        Dim useDefaultButton = DialogKit.NewButton("&Default Icon", DialogResult.None)
+        buttonsRow.Controls.AddRange(New Control() {changeIconButton, usePictureButton, useDefaultButton})
         DialogKit.AddRow(grid, "Icon:", buttonsRow)
 
         Dim optionsBox As New FlowLayoutPanel() With {
@@ -107,8 +107,8 @@ Public Class ItemPropertiesDialog
         DialogKit.SetTip(Me, _arguments, "Extra command-line options passed to the app when it starts.")
         DialogKit.SetTip(Me, _workDir, "The folder the app starts in. Leave it empty for the app’s own folder.")
         DialogKit.SetTip(Me, changeIconButton, "Choose an icon from an app, a DLL or an icon file.")
-        DialogKit.SetTip(Me, usePicture, "Use a picture (PNG, JPEG and others) as the icon.")
-        DialogKit.SetTip(Me, useDefault, "Go back to the icon Windows shows for it.")
+        DialogKit.SetTip(Me, usePictureButton, "Use a picture (PNG, JPEG and others) as the icon.")
+        DialogKit.SetTip(Me, useDefaultButton, "Go back to the icon Windows shows for it.")
         DialogKit.SetTip(Me, _admin, "Always start it with administrator rights. Windows asks for permission each time.")
         DialogKit.SetTip(Me, _contents,
             "Open the folder as a submenu listing what is in it, instead of opening it in File Explorer.")
@@ -135,8 +135,8 @@ Public Class ItemPropertiesDialog
 
         AddHandler browseButton.Click, Sub() Browse()
         AddHandler changeIconButton.Click, Sub() ChangeIcon()
-        AddHandler usePicture.Click, Sub() UseImage()
-        AddHandler useDefault.Click, Sub() UseDefaultIcon()
+        AddHandler usePictureButton.Click, Sub() UseImage()
+        AddHandler useDefaultButton.Click, Sub() UseDefaultIcon()
         ' OK carries DialogResult.OK, so the form closes after Apply unless Apply resets
         ' DialogResult to None.
         AddHandler okButton.Click, AddressOf Apply

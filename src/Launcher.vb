@@ -81,18 +81,18 @@ Public NotInheritable Class Launcher
             Sub()
                 Select Case snapshot.Kind
                     Case ItemKind.StoreApp
-                        Dim sa = Execute("shell:AppsFolder\" & snapshot.Path, "", "", False)
+                        Dim failure = Execute("shell:AppsFolder\" & snapshot.Path, "", "", False)
                         ' A cancelled prompt (1223) stays silent; any other failure is
                         ' reported as Missing.
-                        If sa IsNot Nothing AndAlso sa.NativeErrorCode <> ERROR_CANCELLED Then
+                        If failure IsNot Nothing AndAlso failure.NativeErrorCode <> ERROR_CANCELLED Then
                             OnUi(Sub() Notifier.PostItemProblem(snapshot, PathState.Missing,
                                 "Windows couldn’t start the app. It may have been uninstalled."))
                         End If
                     Case ItemKind.WebLink
-                        Dim we = Execute(snapshot.Path, "", "", False)
+                        Dim failure = Execute(snapshot.Path, "", "", False)
                         ' No probe is done for links, so failures are reported with state
                         ' Exists and the shell's message.
-                        If we IsNot Nothing AndAlso we.NativeErrorCode <> ERROR_CANCELLED Then OnUi(Sub() Notifier.PostItemProblem(snapshot, PathState.Exists, "Windows couldn’t open the address: " & we.Message))
+                        If failure IsNot Nothing AndAlso failure.NativeErrorCode <> ERROR_CANCELLED Then OnUi(Sub() Notifier.PostItemProblem(snapshot, PathState.Exists, "Windows couldn’t open the address: " & failure.Message))
                     Case Else
                         Dim target = SafeIO.ExpandPath(snapshot.Path)
                         ' Anything other than Exists, missing or unreachable, toasts with that
@@ -133,9 +133,9 @@ Public NotInheritable Class Launcher
                 If app.IsStoreApp Then
                     ' MSIX / Microsoft apps: CatalogApp.Target is the AppID;
                     ' activate via the shell: namespace (no verb, no "runas").
-                    Dim cancel = Execute("shell:AppsFolder\" & app.Target, "", "", False)
+                    Dim failure = Execute("shell:AppsFolder\" & app.Target, "", "", False)
                     ' Any non-cancel failure also asks the catalog to refresh.
-                    If cancel IsNot Nothing AndAlso cancel.NativeErrorCode <> ERROR_CANCELLED Then
+                    If failure IsNot Nothing AndAlso failure.NativeErrorCode <> ERROR_CANCELLED Then
                         OnUi(Sub() Notifier.PostInstalledAppProblem(app, Nothing))
                         AppCatalog.RequestRefresh()
                     End If

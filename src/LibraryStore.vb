@@ -228,8 +228,8 @@ Public NotInheritable Class LibraryStore
                     loadedLibrary.ModifiedAt = modifiedAt
                 End If
 
-                For Each linking In ReadMulti(root, "HiddenInstalledApps")
-                    loadedLibrary.HiddenInstalledApps.Add(linking)
+                For Each appKey In ReadMulti(root, "HiddenInstalledApps")
+                    loadedLibrary.HiddenInstalledApps.Add(appKey)
                 Next
 
                 ' Pass 1: the flat maps, keyed by id.

@@ -164,14 +164,14 @@ Public Class ManagerForm
 
         ' ---- initial state ---------------------------------------------------
         _folderId = LibraryStore.Library.Root.Id
-        RestoreBounds_()
+        RestoreSavedBounds()
         SetView(CType(Settings.ManagerView, View))
         RebuildTree()
 
         ResumeLayout()
     End Sub
 
-    Private Sub RestoreBounds_()
+    Private Sub RestoreSavedBounds()
         Try
             ' Stored as "x,y,width,height,maximized", as written in OnFormClosing; for example
             ' "100,80,980,600,1".
@@ -199,7 +199,7 @@ Public Class ManagerForm
                 If numbers.Length >= 5 AndAlso numbers(4) = 1 Then WindowState = FormWindowState.Maximized
             End If
         Catch ex As Exception
-            AppLog.Caught(ex, "RestoreBounds_")
+            AppLog.Caught(ex, "RestoreSavedBounds")
         End Try
     End Sub
 
@@ -973,7 +973,7 @@ Public Class ManagerForm
         Dim folder As LibraryFolder = CurrentFolder()
         Dim manual As Boolean = (folder IsNot Nothing AndAlso IsManualOrder(folder))
         Dim modifiable As List(Of Row) = rows.Where(Function(r) r.Kind = RowKind.Folder OrElse r.Kind = RowKind.Item).ToList()
-        Dim one As Boolean = (rows.Count = 1)
+        Dim oneSelected As Boolean = (rows.Count = 1)
 
         ' Enable each command for the selection and the folder shown.
         For Each item As ToolStripMenuItem In {_cmdNewFolder, _cmdAddFiles, _cmdAddFolder, _cmdAddApps, _cmdAddWeb, _cmdImport}
@@ -984,12 +984,12 @@ Public Class ManagerForm
         Next
         _cmdAddSeparator.Enabled = inLibrary AndAlso manual
 
-        _cmdOpen.Enabled = one
-        _cmdOpenLocation.Enabled = one AndAlso FirstSelectedPath() IsNot Nothing
-        _cmdRename.Enabled = one AndAlso modifiable.Count = 1
+        _cmdOpen.Enabled = oneSelected
+        _cmdOpenLocation.Enabled = oneSelected AndAlso FirstSelectedPath() IsNot Nothing
+        _cmdRename.Enabled = oneSelected AndAlso modifiable.Count = 1
         ' With nothing selected, Properties shows the folder on display; on the Installed apps row
         ' it shows the top level.
-        _cmdProperties.Enabled = (one AndAlso (modifiable.Count = 1 OrElse rows(0).Kind = RowKind.InstalledApps)) OrElse
+        _cmdProperties.Enabled = (oneSelected AndAlso (modifiable.Count = 1 OrElse rows(0).Kind = RowKind.InstalledApps)) OrElse
                                  (rows.Count = 0 AndAlso inLibrary)
 
         ' Icons can change only when every selected row is a folder or an item.

@@ -92,10 +92,10 @@ Public NotInheritable Class MenuScrolling
         If Not Available Then Return False
         Try
             If Not CBool(RequiresProperty.GetValue(menu)) Then Return False
-            Dim button As PropertyInfo = If(upward, UpProperty, DownProperty)
+            Dim buttonProperty As PropertyInfo = If(upward, UpProperty, DownProperty)
             ' A count of zero or less still scrolls one step.
             For i = 1 To Math.Max(1, lines)
-                Dim arrow = TryCast(button.GetValue(menu), ToolStripItem)
+                Dim arrow = TryCast(buttonProperty.GetValue(menu), ToolStripItem)
                 ' A disabled arrow means that end is reached, so extra steps are dropped.
                 If arrow Is Nothing OrElse Not arrow.Enabled Then Exit For
                 ScrollMethod.Invoke(menu, New Object() {upward})

@@ -90,11 +90,11 @@ Public NotInheritable Class Notifier
     End Property
 
     ''' <summary>Escapes text for an XML text node or attribute.</summary>
-    Private Shared Function X(text As String) As String
+    Private Shared Function XmlEscape(text As String) As String
         ' Escape covers the five XML special characters, so the result fits text nodes and
         ' quoted attributes alike: a<b becomes a&lt;b. A null title or body becomes an empty
         ' string.
-        Return Security.SecurityElement.Escape(If(text, String.Empty)) & String.Empty
+        Return Security.SecurityElement.Escape(If(text, String.Empty))
     End Function
 
     ''' <summary>
@@ -134,7 +134,7 @@ Public NotInheritable Class Notifier
         RunOnUi(Sub()
                     ' Show is reached only when CanToast is True. A False from either one
                     ' leads to the dialog, but only for important notices.
-                    If CanToast AndAlso Show($"<toast><visual><binding template=""ToastGeneric""><text>{X(title)}</text><text>{X(body)}</text></binding></visual></toast>", Nothing) Then Return
+                    If CanToast AndAlso Show($"<toast><visual><binding template=""ToastGeneric""><text>{XmlEscape(title)}</text><text>{XmlEscape(body)}</text></binding></visual></toast>", Nothing) Then Return
                     ' Caption example: title "Saved" gives "Saved – " followed by the product
                     ' name.
                     If important Then MessageBox.Show(body, $"{title} – {AppInfo.ProductName}", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -170,8 +170,8 @@ Public NotInheritable Class Notifier
         Dim title = $"""{app.Name}"" was installed"
         RunOnUi(Sub()
                     If CanToast Then
-                        Dim xml = $"<toast><visual><binding template=""ToastGeneric""><text>{X(title)}</text>" &
-                              $"<text>{X($"Add it to your {AppInfo.ProductName} menu?")}</text></binding></visual>" &
+                        Dim xml = $"<toast><visual><binding template=""ToastGeneric""><text>{XmlEscape(title)}</text>" &
+                              $"<text>{XmlEscape($"Add it to your {AppInfo.ProductName} menu?")}</text></binding></visual>" &
                               "<actions><action content=""Add to Menu"" arguments=""add"" activationType=""foreground""/>" &
                               "<action content=""Add to a Folder…"" arguments=""folder"" activationType=""foreground""/></actions></toast>"
                         ' A body click passes an empty argument and matches neither action, so
@@ -189,8 +189,8 @@ Public NotInheritable Class Notifier
     Public Shared Sub PostNewApps(count As Integer)
         RunOnUi(Sub()
                     If CanToast Then
-                        Dim xml = $"<toast><visual><binding template=""ToastGeneric""><text>{X($"{count} new apps were installed")}</text>" &
-                              $"<text>{X("Add the ones you want to your menu in Manage Menu, with Add Installed Apps.")}</text></binding></visual>" &
+                        Dim xml = $"<toast><visual><binding template=""ToastGeneric""><text>{XmlEscape($"{count} new apps were installed")}</text>" &
+                              $"<text>{XmlEscape("Add the ones you want to your menu in Manage Menu, with Add Installed Apps.")}</text></binding></visual>" &
                               "<actions><action content=""Open Manage Menu"" arguments=""manage"" activationType=""foreground""/></actions></toast>"
                         ' Every activation opens the manager, including a click on the toast
                         ' body.
@@ -203,8 +203,8 @@ Public NotInheritable Class Notifier
     ''' activation of the toast calls <paramref name="onOpen"/>.</summary>
     Public Shared Sub PostUpdateAvailable(version As String, onOpen As Action)
         RunOnUi(Sub()
-                    Dim xml = $"<toast><visual><binding template=""ToastGeneric""><text>{X($"{AppInfo.ProductName} {version} is available")}</text>" &
-                              $"<text>{X("A newer version is ready to install. Your menu and settings stay as they are.")}</text></binding></visual>" &
+                    Dim xml = $"<toast><visual><binding template=""ToastGeneric""><text>{XmlEscape($"{AppInfo.ProductName} {version} is available")}</text>" &
+                              $"<text>{XmlEscape("A newer version is ready to install. Your menu and settings stay as they are.")}</text></binding></visual>" &
                               "<actions><action content=""See What’s New…"" arguments=""update"" activationType=""foreground""/></actions></toast>"
                     ' There is no fallback here: with toasts unavailable the update notice is
                     ' not shown at all.
@@ -240,8 +240,8 @@ Public NotInheritable Class Notifier
         End If
 
         RunOnUi(Sub()
-                    Dim xml = $"<toast><visual><binding template=""ToastGeneric""><text>{X(title)}</text>" &
-                              $"<text>{X(message)}</text></binding></visual>" &
+                    Dim xml = $"<toast><visual><binding template=""ToastGeneric""><text>{XmlEscape(title)}</text>" &
+                              $"<text>{XmlEscape(message)}</text></binding></visual>" &
                               "<actions><action content=""Locate…"" arguments=""locate"" activationType=""foreground""/>" &
                               "<action content=""Remove from Menu"" arguments=""remove"" activationType=""foreground""/></actions></toast>"
                     ' The dialog is shown whenever the toast isn't. That includes the user
@@ -293,8 +293,8 @@ Public NotInheritable Class Notifier
         RunOnUi(Sub()
                     Dim actions = If(reason Is Nothing, "",
                                      "<actions><action content=""Hide from Menu"" arguments=""hide"" activationType=""foreground""/></actions>")
-                    Dim xml = $"<toast><visual><binding template=""ToastGeneric""><text>{X(title)}</text>" &
-                              $"<text>{X(message)}</text></binding></visual>{actions}</toast>"
+                    Dim xml = $"<toast><visual><binding template=""ToastGeneric""><text>{XmlEscape(title)}</text>" &
+                              $"<text>{XmlEscape(message)}</text></binding></visual>{actions}</toast>"
                     ' Only the toast offers Hide; the dialog fallback below has just OK.
                     If CanToast AndAlso Show(xml, Sub(arg)
                                                       If arg = "hide" Then

@@ -171,7 +171,7 @@ Public NotInheritable Class SafeIO
 
     ' Hits HKCU once (cached) and HKCR per unique extension (also cached) so non-association
     ' shortcuts aren't probed repeatedly.
-    Private Shared ReadOnly ExtensionVisibility As New ConcurrentDictionary(Of String, Boolean)(StringComparer.OrdinalIgnoreCase)
+    Private Shared ReadOnly RegisteredExtensions As New ConcurrentDictionary(Of String, Boolean)(StringComparer.OrdinalIgnoreCase)
     ''' <summary>
     ''' Nothing until the first read. It is read once per process, so later Explorer setting changes
     ''' are not seen.
@@ -219,7 +219,7 @@ Public NotInheritable Class SafeIO
         ' With extensions shown, HKCR is never consulted.
         If Not HideKnownExtensions Then Return fileName
         ' HKCR probe for the extension tells us whether the shell would strip it.
-        Dim isRegistered = ExtensionVisibility.GetOrAdd(ext,
+        Dim isRegistered = RegisteredExtensions.GetOrAdd(ext,
             Function(e)
                 ' One entry per extension, case-insensitive. A registry error caches False for the
                 ' rest of the process.

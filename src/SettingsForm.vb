@@ -164,13 +164,13 @@ Public Class SettingsForm
     ''' <summary>Sizes the tabs so the pages fit: the tallest page decides
     ''' the height, the widest the width, up to what the screen has room for.</summary>
     Protected Overrides Sub OnLoad(ByVal e As EventArgs)
-        Dim baseline = Size.Empty
+        Dim largestPage = Size.Empty
         For Each p As TabPage In _tabs.TabPages
             ' Each page holds exactly one control, the panel made by Page. An empty size asks
             ' for the size it wants without limits.
             Dim s = p.Controls(0).GetPreferredSize(Size.Empty)
-            baseline = New Size(Math.Max(baseline.Width, s.Width + p.Padding.Horizontal),
-                                Math.Max(baseline.Height, s.Height + p.Padding.Vertical))
+            largestPage = New Size(Math.Max(largestPage.Width, s.Width + p.Padding.Horizontal),
+                                Math.Max(largestPage.Height, s.Height + p.Padding.Vertical))
         Next
         ' This is what the tab control adds around the page area: the tab headers and borders.
         Dim chrome = _tabs.Size - _tabs.DisplayRectangle.Size
@@ -182,9 +182,9 @@ Public Class SettingsForm
                              area.Height - (Height - _tabs.Height) - 40)
         ' The scroll bar width is added so that a page cut short by the height limit can show
         ' its vertical scroll bar without covering its content.
-        _tabs.Size = New Size(Math.Min(baseline.Width + chrome.Width + SystemInformation.VerticalScrollBarWidth,
+        _tabs.Size = New Size(Math.Min(largestPage.Width + chrome.Width + SystemInformation.VerticalScrollBarWidth,
                                        limit.Width),
-                              Math.Min(baseline.Height + chrome.Height, limit.Height))
+                              Math.Min(largestPage.Height + chrome.Height, limit.Height))
         ' The tabs are sized before the base call raises Load, so the Load handler added in
         ' the constructor runs on the final layout.
         MyBase.OnLoad(e)
@@ -376,11 +376,11 @@ Public Class SettingsForm
         Tip(_placesContents, "Each folder opens as a submenu of the files and folders in it; clicking the folder itself opens it in File Explorer. Clear it to open them in File Explorer straight away.")
 
         ' The first nine folders are the user's own, the rest belong to Windows.
-        Dim column = Columns(UserFolders.All.Take(9).Select(Function(f) CType(_placeBoxes(f), Control)).ToArray())
-        Dim secondColumn = Columns(UserFolders.All.Skip(9).Select(Function(f) CType(_placeBoxes(f), Control)).ToArray())
+        Dim yourFolders = Columns(UserFolders.All.Take(9).Select(Function(f) CType(_placeBoxes(f), Control)).ToArray())
+        Dim windowsFolders = Columns(UserFolders.All.Skip(9).Select(Function(f) CType(_placeBoxes(f), Control)).ToArray())
         Return Page("Folders",
-            Group("Your folders", column),
-            Group("Windows", secondColumn, Note("Administrative Tools shows its tools as a submenu; the others open in their own window.")),
+            Group("Your folders", yourFolders),
+            Group("Windows", windowsFolders, Note("Administrative Tools shows its tools as a submenu; the others open in their own window.")),
             Group("In the menu", Row(FieldLabel("S&how them:"), _placesAt), _placesContents))
     End Function
 

@@ -363,8 +363,8 @@ Public NotInheritable Class ShellContextMenu
                             Dim tag = TryCast(item.Tag, String)
                             If TypeOf item Is ToolStripSeparator Then
                                 separate = True
-                            ElseIf tag Is Nothing OrElse Not tag.StartsWith(ItemActions.SameAsWindowsVerb) _
-                                   OrElse Not verbs.Contains(tag.Substring(ItemActions.SameAsWindowsVerb.Length)) Then
+                            ElseIf tag Is Nothing OrElse Not tag.StartsWith(ItemActions.WindowsVerbPrefix) _
+                                   OrElse Not verbs.Contains(tag.Substring(ItemActions.WindowsVerbPrefix.Length)) Then
                                 If separate AndAlso GetMenuItemCount(hmenu) > 0 Then AppendMenuW(hmenu, MF_SEPARATOR, UIntPtr.Zero, Nothing)
                                 separate = False
                                 Dim menuItem = TryCast(item, ToolStripMenuItem)

@@ -243,13 +243,13 @@ Public NotInheritable Class UpdateService
         Try
             Dim keyBytes = Convert.FromBase64String(publicKeyBase64)
             ' FromByteArray refuses a key with unexpected trailing bytes; P-256 only.
-            Dim verifier = DirectCast(PublicKeyFactory.CreateKey(SubjectPublicKeyInfo.GetInstance(Asn1Object.FromByteArray(keyBytes))), ECPublicKeyParameters)
-            If verifier.Parameters.Curve.FieldSize <> 256 Then Return False
+            Dim publicKey = DirectCast(PublicKeyFactory.CreateKey(SubjectPublicKeyInfo.GetInstance(Asn1Object.FromByteArray(keyBytes))), ECPublicKeyParameters)
+            If publicKey.Parameters.Curve.FieldSize <> 256 Then Return False
             Dim sig = Convert.FromBase64String(signatureBase64)
             ' Accept both signature encodings an implementation may produce.
             Dim verifies = Function(algorithm As String)
                                Dim signer = SignerUtilities.GetSigner(algorithm)
-                               signer.Init(False, verifier)
+                               signer.Init(False, publicKey)
                                signer.BlockUpdate(message, 0, message.Length)
                                Return signer.VerifySignature(sig)
                            End Function

@@ -185,7 +185,7 @@ Public NotInheritable Class UpdateUi
                             ' thread. A fraction of 0.456 shows as 46; values outside 0–1 are
                             ' clamped.
                             Dim progress = New Progress(Of Double)(Sub(p) bar.Value = CInt(Math.Min(Math.Max(p * 100, 0), 100)))
-                            Dim installer = Await UpdateService.DownloadAndStageAsync(update, progress, cancel.Token)
+                            Dim stagedExe = Await UpdateService.DownloadAndStageAsync(update, progress, cancel.Token)
 
                             ' Nothing here means the download finished after the user closed the
                             ' dialog, so nothing is installed.
@@ -201,7 +201,7 @@ Public NotInheritable Class UpdateUi
 
                             ' Runs off the UI thread so the dialog keeps painting; it gets no
                             ' token and can't be stopped.
-                            Await Task.Run(Sub() UpdateService.Install(installer, Nothing))
+                            Await Task.Run(Sub() UpdateService.Install(stagedExe, Nothing))
                             restarting = True
                             ' Closing the dialog returns ShowDialog below, and only then does the
                             ' restart happen.

@@ -3,7 +3,7 @@ Imports System.Threading
 Public Class DialogTests
 
     ''' <summary>Acts on a dialog once one opens, from a timer that ticks inside its modal loop.</summary>
-    Private Shared Function WhenWindowOpens(act As Action(Of Form)) As IDisposable
+    Private Shared Function WhenDialogOpens(act As Action(Of Form)) As IDisposable
         Dim timer As New System.Windows.Forms.Timer() With {.Interval = 200}
         AddHandler timer.Tick, Sub()
                                    Dim dialog = OpenDialog()
@@ -18,7 +18,7 @@ Public Class DialogTests
     <Fact>
     Public Sub RememberedChoiceAnswersWithoutAsking()
         ' A dialog shown by mistake is closed, which answers Cancel.
-        Using scratch As New ScratchRegistry(), answer = WhenWindowOpens(Sub(f) f.Close())
+        Using scratch As New ScratchRegistry(), answer = WhenDialogOpens(Sub(f) f.Close())
             Settings.OnClose = CloseChoice.Quit
             Assert.Equal(DialogResult.Abort, Controller().AskKeepRunningOrQuit(Nothing, False))
             Settings.OnClose = CloseChoice.KeepRunning
@@ -28,7 +28,7 @@ Public Class DialogTests
 
     <Fact>
     Public Sub KeepRunningWithRememberTickedIsRemembered()
-        Using scratch As New ScratchRegistry(), answer = WhenWindowOpens(Sub(f)
+        Using scratch As New ScratchRegistry(), answer = WhenDialogOpens(Sub(f)
                                                                              f.Controls.OfType(Of CheckBox)().Single().Checked = True
                                                                              f.Controls.OfType(Of Button)().First(Function(b) b.Text.StartsWith("Run in the System Tray")).PerformClick()
                                                                          End Sub)

@@ -1,4 +1,4 @@
-''' <summary>Settings window jobs that run through the form itself.</summary>
+''' <summary>What the Settings window does, run through the form itself.</summary>
 Public Class SettingsFormTests
 
     <Fact>
@@ -11,8 +11,8 @@ Public Class SettingsFormTests
                 ' Creating the form installs the UI thread's context, which the catalogue posts its results to.
                 AppCatalog.Start()
                 form.Show()
-                Dim count = All(form).OfType(Of Label)().Single(Function(l) l.Text.Contains("installed apps"))
-                Assert.True(Pump(Function() count.Text = "1 installed apps found.", 20))
+                Dim countLabel = All(form).OfType(Of Label)().Single(Function(l) l.Text.Contains("installed apps"))
+                Assert.True(Pump(Function() countLabel.Text = "1 installed apps found.", 20))
 
                 Dim refresh = All(form).OfType(Of Button)().Single(Function(b) b.Text = "Re&fresh Now")
                 Dim page As Control = refresh
@@ -21,9 +21,9 @@ Public Class SettingsFormTests
                 End While
                 DirectCast(page.Parent, TabControl).SelectedTab = DirectCast(page, TabPage)
                 refresh.PerformClick()
-                Assert.StartsWith("Looking for installed apps", count.Text)
+                Assert.StartsWith("Looking for installed apps", countLabel.Text)
 
-                Assert.True(Pump(Function() count.Text = "1 installed apps found.", 20))
+                Assert.True(Pump(Function() countLabel.Text = "1 installed apps found.", 20))
             Finally
                 AppCatalog.Stop()
                 AppCatalog.ProgramFoldersOverride = Nothing

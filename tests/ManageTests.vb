@@ -1,6 +1,6 @@
 
 ''' <summary>The commands menu, the Manage Menu window, the About window and the Help menu, opened as the app opens them.</summary>
-Public Class ManageJobsTests
+Public Class ManageTests
 
     Private Shared Function Texts(items As IEnumerable) As String()
         Return items.OfType(Of ToolStripMenuItem)().Select(Function(i) i.Text).ToArray()

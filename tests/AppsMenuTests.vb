@@ -2,7 +2,7 @@ Imports System.Drawing
 Imports System.Threading
 
 ''' <summary>Launching, browsing a folder link and searching, through the shown apps menu.</summary>
-Public Class MenuJobsTests
+Public Class AppsMenuTests
 
     ''' <summary>Shows the apps menu over items, the test thread playing the UI thread.</summary>
     Private Shared Sub WithMenu(items As LibraryItem(), act As Action(Of AppsMenu), Optional search As Boolean = False)

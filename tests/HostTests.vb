@@ -3,7 +3,7 @@ Imports System.Threading
 Imports Microsoft.Win32
 
 ''' <summary>Start, hot key, taskbar button, error log and appearance, through AppController, HostWindow and Program.</summary>
-Public Class HostJobsTests
+Public Class HostTests
 
     ''' <summary>The app started as Program.Main starts it; exits on Dispose.</summary>
     Private NotInheritable Class Started
