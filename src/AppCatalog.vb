@@ -551,17 +551,14 @@ Public NotInheritable Class AppCatalog
     ''' </summary>
     Private Shared Iterator Function EnumerateStoreApps() As IEnumerable(Of CatalogApp)
         Dim appsFolder As Object = Nothing
-        Dim iidShellItem = NativeMethods.IID_IShellItem
         ' A non-zero result leaves the store apps out, and the iterator yields nothing.
-        If NativeMethods.SHCreateItemFromParsingName("shell:AppsFolder", IntPtr.Zero, iidShellItem, appsFolder) <> 0 OrElse appsFolder Is Nothing Then Exit Function
+        If NativeMethods.SHCreateItemFromParsingName("shell:AppsFolder", IntPtr.Zero, NativeMethods.IID_IShellItem, appsFolder) <> 0 OrElse appsFolder Is Nothing Then Exit Function
         Dim folder = DirectCast(appsFolder, NativeMethods.IShellItem)
         Dim en As Object = Nothing
-        Dim bhidEnumItems = NativeMethods.BHID_EnumItems
-        Dim iidEnumShellItems = NativeMethods.IID_IEnumShellItems
         Try
             ' On failure the folder is released here, because the Finally below is not reached
             ' yet.
-            folder.BindToHandler(IntPtr.Zero, bhidEnumItems, iidEnumShellItems, en)
+            folder.BindToHandler(IntPtr.Zero, NativeMethods.BHID_EnumItems, NativeMethods.IID_IEnumShellItems, en)
         Catch ex As Exception
             AppLog.Caught(ex, NameOf(EnumerateStoreApps))
             Marshal.ReleaseComObject(folder)

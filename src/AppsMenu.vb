@@ -961,8 +961,8 @@ Public Class AppsMenu
         Const MaxResults = 20000
         Const MaxDepth = 5
         ' System entries are always skipped. Hidden ones are skipped unless showHidden.
-        Dim skip = CType(FileAttributes.System Or
-                       If(showHidden, CType(0, FileAttributes), FileAttributes.Hidden), FileAttributes)
+        Dim skip = FileAttributes.System Or
+                       If(showHidden, CType(0, FileAttributes), FileAttributes.Hidden)
         Dim eo As New EnumerationOptions With {.IgnoreInaccessible = True, .AttributesToSkip = skip}
         Dim queue As New Queue(Of KeyValuePair(Of String, Integer))()
         queue.Enqueue(New KeyValuePair(Of String, Integer)(root, 0))

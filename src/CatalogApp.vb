@@ -30,7 +30,7 @@ Public Class CatalogApp
         Get
             ' Store targets are shell:AppsFolder names, not files, so they need ForStoreApp. A new
             ' IconSource is built on every read.
-            If Not IsStoreApp Then Return IconSource.ForPath(Target, 2)
+            If Not IsStoreApp Then Return IconSource.ForPath(Target, StockIcon.Apps)
             Return IconSource.ForStoreApp(Target)
         End Get
     End Property

@@ -68,14 +68,13 @@ Module DialogKit
     ''so each call site names the result and nothing about the button's size.
     Public Function NewButton(text As String,
                       Optional result As DialogResult = DialogResult.None) As Button
-        Dim b As New Button With {
+        Return New Button With {
             .Text = text,
             .DialogResult = result,
             .AutoSize = True,
             .MinimumSize = New Size(88, 0),
             .UseVisualStyleBackColor = True
         }
-        Return b
     End Function
 
     ''Build a row label for the left wall of a grid.

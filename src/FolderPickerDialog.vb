@@ -72,7 +72,7 @@ Public Class FolderPickerDialog
         'Folder Images
         Dim px = LogicalToDeviceUnits(16)
         _images.ImageSize = New Size(px, px)
-        _images.Images.Add("folder", IconProvider.GetStock(3, px))
+        _images.Images.Add("folder", IconProvider.GetStock(StockIcon.Folder, px))
         _images.Images.Add("menu",
         IconProvider.GetImage(New IconSource With {.Kind = IconSourceKind.Self}, px, Nothing))
         _tree.ImageList = _images

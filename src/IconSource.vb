@@ -70,7 +70,7 @@ Public Class IconSource
   Public Shared Function ForStoreApp(aumid As String) As IconSource
     ' MS Store / Settings pages: the icon is resolved from the AUMID, with a
     ' generic application stock icon as the fallback.
-    Return New IconSource With {.Kind = IconSourceKind.AppsFolder, .Value = aumid, .FallbackStock = 2}
+    Return New IconSource With {.Kind = IconSourceKind.AppsFolder, .Value = aumid, .FallbackStock = StockIcon.Apps}
   End Function
 
   ' Extensions that name a real, distinct per-file icon; every other
@@ -86,13 +86,13 @@ Public Class IconSource
   ''' every other file extension collapses to a single generic type icon shared
   ''' across all of that extension, so a large mixed folder stays cheap.</summary>
   Public Shared Function ForFileEntry(path As String, isDirectory As Boolean) As IconSource
-    ' Directories fall back to 3, matching StockFor for folders.
-    If isDirectory Then Return ForPath(path, 3)
+    ' Directories fall back to StockIcon.Folder, matching StockFor for folders.
+    If isDirectory Then Return ForPath(path, StockIcon.Folder)
     Dim ext As String = IO.Path.GetExtension(path)
     If PerFileExtensions.Contains(ext) Then
-      ' .exe files fall back to 2, the same stock StockFor gives applications; other per-file
+      ' .exe files fall back to StockIcon.Apps, the same stock StockFor gives applications; other per-file
       ' types use 0, like plain files.
-      Return ForPath(path, If(ext.Equals(".exe", StringComparison.OrdinalIgnoreCase), 2, 0))
+      Return ForPath(path, If(ext.Equals(".exe", StringComparison.OrdinalIgnoreCase), StockIcon.Apps, 0))
     End If
     ' Files without an extension all share the "." value instead of an empty one.
     Return New IconSource With {.Kind = IconSourceKind.Extension, .Value = If(ext.Length = 0, ".", ext), .FallbackStock = 0}
@@ -116,17 +116,17 @@ Public Class IconSource
   Public Shared Function ForFolder(folder As LibraryFolder) As IconSource
     If folder.IconData IsNot Nothing AndAlso folder.IconData.Length > 0 Then
       Return New IconSource With {.Kind = IconSourceKind.Data, .Data = folder.IconData,
-                                  .FallbackStock = 3}
+                                  .FallbackStock = StockIcon.Folder}
     End If
-    Return ForStock(3)
+    Return ForStock(StockIcon.Folder)
   End Function
 
   Public Shared Function StockFor(kind As ItemKind) As Integer
     Select Case kind
-      Case ItemKind.Folder : Return 3
+      Case ItemKind.Folder : Return StockIcon.Folder
       Case ItemKind.WebLink : Return 13
       Case ItemKind.File : Return 0
-      Case Else : Return 2 ' Application / StoreApp
+      Case Else : Return StockIcon.Apps ' Application / StoreApp
     End Select
   End Function
 

@@ -387,8 +387,8 @@ Public NotInheritable Class LibraryStore
             .Hidden = ReadInt(k, "Hidden") <> 0,
             .IconData = TryCast(k.GetValue("Icon"), Byte())}
         Dim sort = ReadInt(k, "Sort")
-        ' An unknown Sort number falls back to 0 instead of failing the load.
-        folder.Sort = CType(If(System.Enum.IsDefined(GetType(MenuSort), sort), sort, 0), MenuSort)
+        ' An unknown Sort number falls back to UseDefault instead of failing the load.
+        folder.Sort = CType(If(System.Enum.IsDefined(GetType(MenuSort), sort), sort, MenuSort.UseDefault), MenuSort)
 
         Dim entry As LayoutEntry = Nothing
         ' An absent Layout leaves the folder's default; a present but empty one gives an empty
@@ -419,7 +419,7 @@ Public NotInheritable Class LibraryStore
             .Id = id,
             .Name = If(TryCast(k.GetValue("Name"), String), ""),
             .CustomName = If(TryCast(k.GetValue("CustomName"), String), ""),
-            .Kind = CType(If(System.Enum.IsDefined(GetType(ItemKind), kind), kind, 1), ItemKind),
+            .Kind = CType(If(System.Enum.IsDefined(GetType(ItemKind), kind), kind, ItemKind.File), ItemKind),
             .Path = If(TryCast(k.GetValue("Path", "", Microsoft.Win32.RegistryValueOptions.DoNotExpandEnvironmentNames), String), ""),
             .Arguments = If(TryCast(k.GetValue("Arguments"), String), ""),
             .WorkingDirectory = If(TryCast(k.GetValue("WorkingDirectory", "", Microsoft.Win32.RegistryValueOptions.DoNotExpandEnvironmentNames), String), ""),

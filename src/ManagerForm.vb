@@ -340,10 +340,10 @@ Public Class ManagerForm
 
     Private Sub BuildCommands()
         ' ---- the commands, applicable in a library folder -------------------
-        _cmdNewFolder = Cmd("&New Folder", AddressOf NewFolder, Keys.Control Or Keys.Shift Or Keys.N, stock:=3)
+        _cmdNewFolder = Cmd("&New Folder", AddressOf NewFolder, Keys.Control Or Keys.Shift Or Keys.N, stock:=StockIcon.Folder)
         _cmdAddFiles = Cmd("Add &Files or Apps…", AddressOf AddFiles, Keys.Control Or Keys.O)
         _cmdAddFolder = Cmd("Add F&older Link…", AddressOf AddFolderLink)
-        _cmdAddApps = Cmd("Add &Installed Apps…", AddressOf AddInstalledApps, Keys.Control Or Keys.I, stock:=2)
+        _cmdAddApps = Cmd("Add &Installed Apps…", AddressOf AddInstalledApps, Keys.Control Or Keys.I, stock:=StockIcon.Apps)
         _cmdAddWeb = Cmd("Add &Web Link…", AddressOf AddWebLink, Keys.Control Or Keys.L, stock:=13)
         _cmdAddSeparator = Cmd("Add &Separator", AddressOf AddSeparator)
         _cmdImport = Cmd("I&mport Folder Structure…", AddressOf ImportStructure)
@@ -427,8 +427,8 @@ Public Class ManagerForm
                                              End Sub
 
         ' ---- the toolbar ----------------------------------------------------
-        Dim newFolderButton As ToolStripButton = Tool("New Folder", AddressOf NewFolder, 3, "Make a folder in the menu (Ctrl+Shift+N)")
-        Dim addAppsButton As ToolStripButton = Tool("Add Installed Apps…", AddressOf AddInstalledApps, 2, "Choose from the apps installed on this PC (Ctrl+I)")
+        Dim newFolderButton As ToolStripButton = Tool("New Folder", AddressOf NewFolder, StockIcon.Folder, "Make a folder in the menu (Ctrl+Shift+N)")
+        Dim addAppsButton As ToolStripButton = Tool("Add Installed Apps…", AddressOf AddInstalledApps, StockIcon.Apps, "Choose from the apps installed on this PC (Ctrl+I)")
         Dim addFileButton As ToolStripButton = Tool("Add File…", AddressOf AddFiles, 0, "Add an app, shortcut or document from a folder on disk (Ctrl+O)")
         Dim addFolderButton As ToolStripButton = Tool("Add Folder…", AddressOf AddFolderLink, 4, "Add a folder on disk: it opens in File Explorer or shows its contents as a submenu")
         Dim addWebButton As ToolStripButton = Tool("Add Web Link…", AddressOf AddWebLink, 13, "Add a web address (Ctrl+L)")
@@ -609,7 +609,7 @@ Public Class ManagerForm
         AddFolderNodes(_rootNode, root)
 
         _catalogNode = New TreeNode("Installed Apps") With {.Tag = "cat:"}
-        Dim catalogKey As String = ImageKeyFor(_treeImages, IconSource.ForStock(2), _smallPx)
+        Dim catalogKey As String = ImageKeyFor(_treeImages, IconSource.ForStock(StockIcon.Apps), _smallPx)
         _catalogNode.ImageKey = catalogKey
         _catalogNode.SelectedImageKey = catalogKey
         _tree.Nodes.Add(_catalogNode)
@@ -643,7 +643,7 @@ Public Class ManagerForm
     End Sub
 
     Private Sub AddCatalogNodes(parentNode As TreeNode, folder As CatalogFolder)
-        Dim key As String = ImageKeyFor(_treeImages, IconSource.ForStock(3), _smallPx)
+        Dim key As String = ImageKeyFor(_treeImages, IconSource.ForStock(StockIcon.Folder), _smallPx)
         For Each f As CatalogFolder In folder.Subfolders
             Dim node As New TreeNode(f.Name) With {.Tag = "cat:" & f.RelativePath, .ImageKey = key, .SelectedImageKey = key}
             parentNode.Nodes.Add(node)
@@ -861,7 +861,7 @@ Public Class ManagerForm
                         locationText = "Not shown (see Settings)"
                         li.ForeColor = SystemColors.GrayText
                 End Select
-                rowIcon = IconSource.ForStock(2)
+                rowIcon = IconSource.ForStock(StockIcon.Apps)
             Case RowKind.CatalogFolder
                 li.Text = r.CatalogFolder.Name
                 typeText = "Start menu folder"
@@ -870,7 +870,7 @@ Public Class ManagerForm
                 ' A Start menu folder is checked while at least one of its apps is shown;
                 ' List_ItemChecked applies its box to all of them.
                 li.Checked = apps.Any(Function(a) Not hidden.Contains(a.Key))
-                rowIcon = IconSource.ForStock(3)
+                rowIcon = IconSource.ForStock(StockIcon.Folder)
             Case RowKind.CatalogApp
                 li.Text = r.App.Name
                 typeText = If(r.App.IsStoreApp, "Microsoft Store app", "App")
@@ -1229,7 +1229,7 @@ Public Class ManagerForm
             LibraryStore.MarkChanged()
             RebuildTree()
             If capped Then MessageBox.Show(Me, String.Format("That folder holds a great deal. The first {0:N0} entries were imported; " &
-                                                "import its subfolders one by one for the rest.", 3000),
+                                                "import its subfolders one by one for the rest.", LibraryEditing.MaxImportedEntries),
                                            Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             SelectEntries({LayoutEntry.ForFolder(imported.Id)})
         End Using

@@ -31,9 +31,6 @@ Public Module Program
     <STAThread>
     Public Sub Main(args As String())
 
-        ' The value read here is discarded.
-        Dim unused = AppInfo.ExecutablePath
-
         ' Handled before the mutex is created, so completing an update never takes or waits on the
         ' single-instance mutex and exits without starting the app.
         If args.Any(Function(a) a.Equals("--complete-update", StringComparison.OrdinalIgnoreCase)) Then
@@ -43,7 +40,7 @@ Public Module Program
 
         Try
             ' A failure is logged and startup carries on without the ID.
-            NativeMethods.SetCurrentProcessExplicitAppUserModelID("Wellatec.LaunchFromSystray")
+            NativeMethods.SetCurrentProcessExplicitAppUserModelID(AppInfo.AppUserModelId)
         Catch ex As Exception
             AppLog.Caught(ex)
         End Try

@@ -195,8 +195,8 @@ Public NotInheritable Class Settings
     ''' <summary>The hotkey's key (the virtual-key code of Keys.Space).</summary>
     Public Shared Property HotKeyKey As Keys
         Get
-            ' 32 is Keys.Space. Any stored integer is cast to Keys without validation.
-            Return CType(ReadInt(NameOf(HotKeyKey), 32), Keys)
+            ' Any stored integer is cast to Keys without validation.
+            Return CType(ReadInt(NameOf(HotKeyKey), Keys.Space), Keys)
         End Get
         Set
             WriteInt(NameOf(HotKeyKey), Value)
@@ -232,8 +232,8 @@ Public NotInheritable Class Settings
     Public Shared Property DefaultSort As MenuSort
         Get
             Dim value = ReadEnum(Of MenuSort)(NameOf(DefaultSort), MenuSort.Manual)
-            ' A stored or parsed 0 is shown as Manual.
-            Return If(value = 0, MenuSort.Manual, value)
+            ' A stored or parsed UseDefault is shown as Manual.
+            Return If(value = MenuSort.UseDefault, MenuSort.Manual, value)
         End Get
         Set
             WriteInt(NameOf(DefaultSort), Value)
@@ -458,10 +458,10 @@ Public NotInheritable Class Settings
         End Set
     End Property
 
-    ''' <summary>The Manager's last List / List With Preview view preference.</summary>
+    ''' <summary>The Manage Menu window's last view, stored as a View value.</summary>
     Public Shared Property ManagerView As Integer
         Get
-            Return ReadInt(NameOf(ManagerView), 1) ' 1 = ManagerView.List
+            Return ReadInt(NameOf(ManagerView), View.Details)
         End Get
         Set
             WriteInt(NameOf(ManagerView), Value)

@@ -357,7 +357,7 @@ Public NotInheritable Class SettingsBackup
             result.Kind = RegistryValueKind.DWord
             ' Bad or oversized hex here throws FormatException or OverflowException, not
             ' InvalidDataException.
-            result.Value = BitConverter.ToInt32(BitConverter.GetBytes(CUInt(UInteger.Parse(spec.Substring(6), Globalization.NumberStyles.HexNumber, Globalization.CultureInfo.InvariantCulture))), 0)
+            result.Value = BitConverter.ToInt32(BitConverter.GetBytes(UInteger.Parse(spec.Substring(6), Globalization.NumberStyles.HexNumber, Globalization.CultureInfo.InvariantCulture)), 0)
         ElseIf spec.StartsWith("hex", StringComparison.OrdinalIgnoreCase) Then
             ' Hex values: "hex:" (binary), "hex(2):" (an expandable string),
             ' "hex(4):" (a DWORD), "hex(7):" (multiple strings), "hex(b):" (a QWORD).

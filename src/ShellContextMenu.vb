@@ -247,18 +247,15 @@ Public NotInheritable Class ShellContextMenu
     Private Shared Function ShellMenuFor(shellName As String) As IContextMenu
         Dim o As Object = Nothing
         Try
-            Dim iid = NativeMethods.IID_IShellItem
             ' A non-zero HRESULT means the name could not be parsed, and the result is Nothing.
-            If NativeMethods.SHCreateItemFromParsingName(shellName, IntPtr.Zero, iid, o) <> 0 _
+            If NativeMethods.SHCreateItemFromParsingName(shellName, IntPtr.Zero, NativeMethods.IID_IShellItem, o) <> 0 _
                OrElse o Is Nothing Then Return Nothing
             Dim item = DirectCast(o, NativeMethods.IShellItem)
 
-            Dim handlerId = BHID_SFUIObject
-            Dim menuId = IID_IContextMenu
             Dim result As Object = Nothing
             ' The HRESULT is ignored here; a failed bind leaves result empty, so the TryCast
             ' returns Nothing.
-            item.BindToHandler(IntPtr.Zero, handlerId, menuId, result)
+            item.BindToHandler(IntPtr.Zero, BHID_SFUIObject, IID_IContextMenu, result)
             Return TryCast(result, IContextMenu)
         Catch ex As Exception
             AppLog.Caught(ex, "ShellMenuFor")

@@ -174,7 +174,7 @@ Public NotInheritable Class UpdateService
         End If
         ' Version, OS and package are looked at only after the signature holds, so an
         ' unverified manifest can neither offer nor hide an update.
-        If manifest.Format <> FormatId OrElse manifest.App <> "launch-from-systray-windows" OrElse
+        If manifest.Format <> FormatId OrElse manifest.App <> AppInfo.UpdateAppId OrElse
            String.IsNullOrEmpty(manifest.Signature) OrElse
            Not VerifySignature(key, Encoding.UTF8.GetBytes(SignedText(manifest)), manifest.Signature) Then
             Return UpdateCheckResult.Failed("The update information couldn’t be verified, so it was ignored.")

@@ -37,8 +37,7 @@ Public NotInheritable Class UpdateUi
         _busy = True
         Using cancel As New CancellationTokenSource()
             Try
-                Dim page As TaskDialogPage = Nothing
-                page = New TaskDialogPage() With {
+                Dim page As New TaskDialogPage() With {
                     .Caption = AppInfo.ProductName,
                     .Heading = "Checking for updates…",
                     .Text = "Looking for a newer version on wellatec.com.",
