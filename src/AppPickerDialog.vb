@@ -101,7 +101,7 @@ Public Class AppPickerDialog
     Private Sub FitColumns()
         If _list.Columns.Count < 2 Then Return
         ' The scroll bar width is always subtracted, so the columns never force a horizontal
-        ' scroll. A 500-pixel client gives w = 483: the name gets 265 and the other column 218.
+        ' scroll. A 500-pixel client gives w = 483: the name gets 266 and the other column 217.
         Dim w = _list.ClientSize.Width - SystemInformation.VerticalScrollBarWidth
         _list.Columns(0).Width = CInt(w * 0.55)
         _list.Columns(1).Width = w - _list.Columns(0).Width

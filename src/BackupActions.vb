@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 
 ''' <summary>
 '''   Back Up / Restore / Reset All — the guarded drivers behind the
-'''   Import/Export group. Restore and Reset ask for confirmation first, since
+'''   Backup page of Settings and the File menu of Manage Menu. Restore and Reset ask for confirmation first, since
 '''   they replace the current settings. The file dialogs open in the remembered
 '''   <see cref="Settings.LastBackupFolder"/>, and success is reported via
 '''   notifications. The callers pass their own form as the owner, so the

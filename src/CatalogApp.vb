@@ -9,12 +9,12 @@ Public Class CatalogApp
     Public Property Name As String = ""
 
     ''' <summary>
-    ''' <para>Stable disambiguator: the path relative to the catalog root.</para>
+    ''' <para>Stable disambiguator: <c>start:</c> and the path relative to the Start menu, or <c>store:</c> and the app id.</para>
     ''' </summary>
     Public Property Key As String = ""
 
     ''' <summary>
-    ''' <para>The launch target: full path to a <c>.exe</c>, or <c>shell:AppsFolder\&lt;AUMID&gt;</c>.</para>
+    ''' <para>The launch target: the full path of the shortcut, or the store app's AUMID.</para>
     ''' </summary>
     Public Property Target As String = ""
 

@@ -4,7 +4,7 @@ Module DialogKit
 
     'Shared dialog layout kit.  This is the *only* place dialog chrome and
     'spacing are defined, so every dialog in the program looks alike:
-    'a borderless window with one pad, a row of wrapping labels,
+    'a fixed or sizable dialog window with one pad, labels that size to their text,
     'field grids that size their text columns to their contents, and
     'buttons packed against the right-hand wall.
     'Nothing here decides what a dialog says — that stays in each dialog.
@@ -105,8 +105,7 @@ Module DialogKit
 
     ''Explain what a control does, in words for a user who cannot see it.  A
     ''title bar says what the dialog is; a tooltip is what a sighted reader gets
-    ''when they point at a control, so the words work out whether one is there
-    ''to be read.
+    ''when they point at a control, and a screen reader is given the same words.
     Public Sub SetTip(owner As Form, c As Control, text As String)
         ' One ToolTip per form, made on the first SetTip for that form. The weak table does not
         ' keep the form alive, and the tip is disposed with the form.
@@ -152,9 +151,9 @@ Module DialogKit
     End Sub
 
     ''Add one row to a grid of this layout: a label in column one, its control
-    ''in column two.  Most row additions intend a label.  If a control in the 
-    ''grid not bound to a label, pass nothing to the string label param to
-    ''spread the control across the entire row.
+    ''in column two.  Most row additions intend a label.  If a control in the
+    ''grid is not bound to a label, pass Nothing as the label to spread the
+    ''control across the entire row.
     Public Sub AddRow(grid As TableLayoutPanel, label As String, field As Control)
         If label IsNot Nothing Then NameAfterLabel(field, label)
         ' The new row's index is the current RowCount, so rows must be appended only through here

@@ -1,29 +1,29 @@
 Imports System.IO
 
 ''' <summary>
-''' Identifies the type of target a toolbar button launches.
+''' Identifies the type of target a menu entry launches.
 ''' </summary>
 Public Enum TargetKind
-    ''' <summary>A tray app, stored with <c>kind: "item"</c> in AppsLibrary.json. Extracts and opens the embedded EXE.</summary>
+    ''' <summary>An item of the menu, stored under Items in the library's registry slot.</summary>
     LibraryItem
 
-    ''' <summary>A tray folder, stored with <c>kind: "folder"</c> in AppsLibrary.json.</summary>
+    ''' <summary>A folder of the menu, stored under Folders in the library's registry slot.</summary>
     LibraryFolder
 
-    ''' <summary>An embedded app catalog, stored in Catalog/catalog.json and included with LaunchFromSystray.vbapp.</summary>
+    ''' <summary>An installed app from the app catalog, which is scanned and not stored.</summary>
     CatalogApp
 
-    ''' <summary>A real file or system path, stored with <c>kind: "file"</c> in AppsLibrary.json.</summary>
+    ''' <summary>A real file or folder on disk, listed from a linked folder.</summary>
     FileEntry
 
 End Enum
 
 ''' <summary>
 ''' Identifies the launch behavior for a managed library item.
-''' This is stored in ManagedItem.json and is separate from TargetKind.
+''' This is stored as the item's Kind value and is separate from TargetKind.
 ''' </summary>
 Public Enum ItemKind
-    ''' <summary>An application launched from Library\Items.</summary>
+    ''' <summary>An application, launched from its path.</summary>
     Application
 
     ''' <summary>A document file or direct file path launched through the default Windows handler.</summary>
@@ -41,7 +41,7 @@ Public Enum ItemKind
 End Enum
 
 ''' <summary>
-''' Identifies the stored record role in AppsLibrary.json or UserMenus.json.
+''' Identifies the kind of an entry in a folder's stored Layout.
 ''' </summary>
 Public Enum LayoutKind
     ''' <summary>The record is a folder entry.</summary>
@@ -59,16 +59,16 @@ Public Enum LayoutKind
 End Enum
 
 ''' <summary>
-''' Controls where the LaunchFromSystray is placed when it runs.
+''' Controls where the app shows itself when it runs.
 ''' </summary>
 Public Enum RunLocation
     ''' <summary>Show only a Notification Area icon.</summary>
     NotificationArea
 
-    ''' <summary>Show only a Taskbar toolbar.</summary>
+    ''' <summary>Show only a taskbar button.</summary>
     Taskbar
 
-    ''' <summary>Show both a Notification Area icon and a Taskbar toolbar.</summary>
+    ''' <summary>Show both a Notification Area icon and a taskbar button.</summary>
     Both
 
 End Enum
@@ -80,7 +80,7 @@ Public Enum TrayClickAction
     ''' <summary>Left click shows the context menu.</summary>
     ShowMenu
 
-    ''' <summary>Left click opens Library Manager when available, otherwise settings.</summary>
+    ''' <summary>Left click opens Manage Menu.</summary>
     OpenManager
 
 End Enum
@@ -89,10 +89,10 @@ End Enum
 ''' Controls how menu entries are ordered before display.
 ''' </summary>
 Public Enum MenuSort
-    ''' <summary>Use each entry's default stored order.</summary>
+    ''' <summary>Use the order chosen as the default in Settings.</summary>
     UseDefault
 
-    ''' <summary>Use manual Layout.json order.</summary>
+    ''' <summary>Use the folder's Layout, arranged by hand.</summary>
     Manual
 
     ''' <summary>Sort by entry name with folders first.</summary>

@@ -1,8 +1,8 @@
 'The folder-picker dialog used wherever an edit, a move, or a new entry
 'has to say which folder it means.  It shows only folders — an entry is
 'only ever placed in a folder — and it can make a new folder on the
-'spot.  The folder a thing would be moved out of is passed as exclude,
-'so it cannot be offered as its own destination.  The caller reads
+'spot.  The folder being moved is passed as exclude, so neither it nor
+'its subfolders are offered as its destination.  The caller reads
 'SelectedFolderId after the dialog, so the picked folder survives even
 'though the dialog itself is disposed.  Selecting a folder and pressing
 'enter is the same as picking it with OK.

@@ -611,7 +611,7 @@ Public NotInheritable Class IconProvider
                 Dim current As Integer
                 Dim entries As List(Of KeyValuePair(Of String, Entry))
                 SyncLock Gate
-                    ' With nothing changed since the last write, SaveCache does nothing.
+                    ' With nothing changed since the last write, Save does nothing.
                     If Not _dirty Then Return
                     _dirty = False
                     current = _session

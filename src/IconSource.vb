@@ -75,13 +75,13 @@ Public Class IconSource
 
   ' Extensions that name a real, distinct per-file icon; every other
   ' extension shares one generic type icon and is grouped by extension in
-  ' the "files()" menu (see ForFileEntry).
+  ' a linked folder's menu (see ForFileEntry).
   Private Shared ReadOnly PerFileExtensions As HashSet(Of String) =
       New HashSet(Of String)({".exe", ".lnk", ".ico", ".url", ".appref-ms", ".msc", ".cpl", ".scr",
                               ".cur", ".ani", ".website", ".library-ms", ".dll", ".pif", ".msi"},
                              StringComparer.OrdinalIgnoreCase)
 
-  ''' <summary>The icon source for one entry discovered inside a "files()"
+  ''' <summary>The icon source for one entry discovered inside a linked
   ''' folder.  Folders and per-file extensions each keep their own real icon;
   ''' every other file extension collapses to a single generic type icon shared
   ''' across all of that extension, so a large mixed folder stays cheap.</summary>

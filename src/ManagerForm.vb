@@ -1705,11 +1705,11 @@ Public Class ManagerForm
     ' ================================================================ drag and drop
 
     Private Class DragPayload
+        Public SourceFolderId As Guid
         ''' <summary>
         ''' Separators and the Installed apps row appear only in Entries, so a drag that holds them
         ''' can only reorder.
         ''' </summary>
-        Public SourceFolderId As Guid
         Public Entries As New List(Of LayoutEntry)
         Public FolderIds As New List(Of Guid)
         Public ItemIds As New List(Of Guid)
@@ -1899,8 +1899,6 @@ Public Class ManagerForm
         ' Entries dragged onto the list of their own folder only change its order, so in a folder
         ' not arranged by hand the drop is refused.
         Dim payload As DragPayload = GetPayload(e.Data)
-        ' Dragging an entry onto the list of its own folder reorders it, which is
-        ' only possible in a folder arranged by hand.
         If payload IsNot Nothing AndAlso target IsNot Nothing AndAlso target.Id = payload.SourceFolderId AndAlso
            payload.Apps.Count = 0 AndAlso Not IsManualOrder(target) Then effect = DragDropEffects.None
         e.Effect = effect

@@ -19,7 +19,7 @@ Public Module Program
     Private _reporting As Boolean
 
     ''' <summary>
-    ''' <para>When the last "the app hit a problem" balloon tip was shown, so that a run of
+    ''' <para>When the last "the app hit a problem" notification was shown, so that a run of
     ''' problems (e.g. while the system is shutting down) doesn't repeat the tip.</para>
     ''' </summary>
     Private _lastNoticeAt As Date = Date.MinValue
@@ -185,7 +185,7 @@ Public Module Program
         Try
             LibraryStore.Flush()
         Catch ex As Exception
-            ' Never let a flush crash crash again.
+            ' Never let a failed flush crash the process again.
         End Try
         ' A fatal exception kills the process. To keep the user out of a cold start: relaunch a
         ' fresh copy, mark it --recovered so it starts only once, and keep crash-loop guards:
@@ -246,7 +246,7 @@ Public Module Program
         _reporting = True
         Try
             AppLog.Error(ex, Nothing)
-            ' At most one "problem" balloon tip every 15 minutes, otherwise a run of
+            ' At most one "problem" notification every 15 minutes, otherwise a run of
             ' them (e.g. before the app shuts down) crowds the screen.
             If (Date.UtcNow - _lastNoticeAt).TotalMinutes >= 15 Then
                 ' Stamped before posting, so a Post that throws still counts toward the 15

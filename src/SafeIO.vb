@@ -198,7 +198,7 @@ Public NotInheritable Class SafeIO
         End Get
     End Property
 
-    ''' <summary> Turn a file name the way the shell does: strip the registered extension
+    ''' <summary> Turn a file name into what the shell shows: strip the registered extension
     ''' for real association candidates when "Show extensions" is off; always strip for the
     ''' launcher-metadata types (.lnk / .url / .appref-ms / .pif), which aren't registered
     ''' associations but are shortcuts and get the same treatment from Explorer.

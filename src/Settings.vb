@@ -137,7 +137,7 @@ Public NotInheritable Class Settings
         End Set
     End Property
 
-    ''' <summary>Whether the "Saved" balloon confirmation is shown after saving the menu.</summary>
+    ''' <summary>Whether notifications are shown.</summary>
     Public Shared Property ShowNotifications As Boolean
         Get
             ' NameOf ties the value name to the property name. Renaming the property changes the
@@ -228,7 +228,7 @@ Public NotInheritable Class Settings
         End Set
     End Property
 
-    ''' <summary>The sort order of the Root System menu.</summary>
+    ''' <summary>The order of folders set to Use the Default Order.</summary>
     Public Shared Property DefaultSort As MenuSort
         Get
             Dim value = ReadEnum(Of MenuSort)(NameOf(DefaultSort), MenuSort.Manual)
@@ -434,7 +434,7 @@ Public NotInheritable Class Settings
     End Property
 
     ''' <summary>The Manager window's position and size (screen coordinates), stored as
-    ''' "X;Y;Width;Height". Empty / malformed / off-screen values are treated as "remember
+    ''' "x,y,width,height,maximized". Empty / malformed / off-screen values are treated as "remember
     ''' nothing" by the consumer.</summary>
     <CodeAnalysis.SuppressMessage("Reliability", "CA2227:Collection properties should be read only", Justification:="<Pending>")>
     Public Shared Property ManagerBounds As String
@@ -499,7 +499,7 @@ Public NotInheritable Class Settings
         End Set
     End Property
 
-    ''' <summary>The version a user asked to skip (e.g. "1.4.1.0" - Empty string if no version
+    ''' <summary>The version a user asked to skip (e.g. "1.4.1" - Empty string if no version
     ''' is being skipped).</summary>
     Public Shared Property SkippedVersion As String
         Get
@@ -511,8 +511,8 @@ Public NotInheritable Class Settings
         End Set
     End Property
 
-    ''' <summary>Optional override of the update source: a local path or <c>file:///</c> URL
-    ''' to the app's 'releases.xml' file (empty = the default source).</summary>
+    ''' <summary>Optional override of the update source: a folder path or web address holding
+    ''' update.json (empty = the default source).</summary>
     Public Shared Property UpdateSource As String
         Get
             ' Trimmed on read only; the setter stores the text as given.

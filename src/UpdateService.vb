@@ -414,7 +414,7 @@ Public NotInheritable Class UpdateService
             ' Only a process started as the incoming copy does anything here; a normal launch
             ' returns at once.
             If Not running.EndsWith(".update.exe", StringComparison.OrdinalIgnoreCase) Then Return
-            ' .update.exe is always .exe here
+            ' The program's own name is the running name with ".update.exe" made ".exe".
             Dim program = running.Substring(0, running.Length - ".update.exe".Length) & ".exe"
             Dim previous = SideName(program, ".previous.exe")
 

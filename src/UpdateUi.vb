@@ -1,7 +1,7 @@
 Imports System.Threading
 
 '''<summary>
-'''User-facing side of updating: the dialogs and balloons that talk to the user,
+'''User-facing side of updating: the dialogs and notifications that talk to the user,
 '''while <see cref="UpdateService"/> does the chores.
 '''</summary>
 Public NotInheritable Class UpdateUi

@@ -4,7 +4,7 @@ Option Explicit On
 Imports System.Threading
 
 ''' <summary>
-''' Resolves the special user and system folders offered in the Options menu.
+''' Resolves the special user and system folders offered in the apps menu.
 ''' Real folders are resolved (path + display name) on a background thread, so
 ''' an unreachable location can never freeze launching.  Explorer namespaces
 ''' (This PC, Control Panel, Recycle Bin) and the Settings app have no raw path
@@ -84,7 +84,7 @@ Public NotInheritable Class UserFolders
   Private Shared _places As Dictionary(Of SystemFolder, KeyValuePair(Of String, String))
   Private Shared _refreshing As Integer   ' 0/1 in-flight guard (Interlocked)
 
-  ''' <summary>Every folder the user can choose to ADD to the Options menu.</summary>
+  ''' <summary>Every folder the user can choose to ADD to the apps menu.</summary>
   Public Shared ReadOnly All As SystemFolder() = {
       SystemFolder.Home, SystemFolder.Desktop, SystemFolder.Documents, SystemFolder.Downloads,
       SystemFolder.Music, SystemFolder.Pictures, SystemFolder.Videos, SystemFolder.OneDrive,
